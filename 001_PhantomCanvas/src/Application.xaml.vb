@@ -1,0 +1,3 @@
+Friend Class Application
+
+End Class

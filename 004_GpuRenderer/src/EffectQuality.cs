@@ -1,0 +1,7 @@
+namespace GpuRenderer;
+
+public enum EffectQuality
+{
+    Final,
+    Interactive
+}

@@ -1,0 +1,9 @@
+namespace PhantomCanvas.Core.Animation;
+
+public enum EasingType
+{
+    Linear,
+    EaseInQuad,
+    EaseOutQuad,
+    EaseInOutQuad
+}

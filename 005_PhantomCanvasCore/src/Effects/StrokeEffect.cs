@@ -1,0 +1,3 @@
+using PhantomCanvas.Core.Common;
+
+namespace PhantomCanvas.Core.Effects;

@@ -1,0 +1,9 @@
+namespace PhantomCanvas.Core.Nodes;
+
+public enum BlendMode
+{
+    Union,
+    Intersect,
+    Subtract,
+    Carve
+}
