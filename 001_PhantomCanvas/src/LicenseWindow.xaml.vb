@@ -3,7 +3,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
-Imports Prilerio.Licensing
+Imports Pixonix.Licensing
 
 ''' <summary>The licence window — shows the machine's licence status and
 ''' accepts an activation key.</summary>

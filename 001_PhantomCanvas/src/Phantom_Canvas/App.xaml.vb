@@ -23,6 +23,7 @@ Namespace Phantom_Canvas
             Dim splash As New SplashScreen("splash.png")
             splash.Show(True) ' Showing with 'True' here auto-closes the splash screen
             Dim appInstance = New App()
+            appInstance.Resources = New AppResources()
             appInstance.Run()
         End Sub
 

@@ -36,6 +36,19 @@ Partial Public Class ModularMainViewModel
         SpriteSheet
     End Enum
 
+    ''' <summary>
+    ''' Closed-path templates in the PolyCurveNode layout: each corner anchor is followed by two
+    ''' handles on the straight edge to the next corner. Callers copy the points before use.
+    ''' </summary>
+    Private NotInheritable Class RectTemplates
+        ''' <summary>A 100 by 100 rectangle centred on the origin, in twelve points.</summary>
+        Public Shared ReadOnly Rect12 As Vec2() = {
+            New Vec2(-50, -50), New Vec2(-25, -50), New Vec2(25, -50),
+            New Vec2(50, -50), New Vec2(50, -25), New Vec2(50, 25),
+            New Vec2(50, 50), New Vec2(25, 50), New Vec2(-25, 50),
+            New Vec2(-50, 50), New Vec2(-50, 25), New Vec2(-50, -25)}
+    End Class
+
 End Class
 
 End Namespace

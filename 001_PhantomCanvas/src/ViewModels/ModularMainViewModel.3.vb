@@ -102,14 +102,19 @@ Partial Public Class ModularMainViewModel
         _currentDocument.ActiveLayerId = _activeLayer?.Id
         _session = New DocumentSession(_currentDocument, True)
         TimelineViewModel.Session = _session
-        UndoCommand = New RelayCommand(AddressOf DoUndo, AddressOf DoCanUndo)
-        RedoCommand = New RelayCommand(AddressOf DoRedo, AddressOf DoCanRedo)
+        UndoCommand = New RelayCommand(AddressOf Undo, AddressOf CanUndo)
+        RedoCommand = New RelayCommand(AddressOf Redo, AddressOf CanRedo)
         AddHandler _session.DocumentReplaced, AddressOf BindSessionDocument
         AddHandler _session.HistoryChanged, AddressOf OnHistoryChanged
         AddHandler TimelineViewModel.PropertyChanged, AddressOf OnTimelineStateChanged
         InitializeArrangeCommands()
         InitializeIsolationCommands()
     End Sub
+
+    ' Set while BindSessionDocument rebinds, so setters pushed back by the UI open no edits.
+    Private _bindingDocument As Boolean
+    ' The edit a transform gesture holds open from Begin* until CommitTransform/CancelTransform.
+    Private _transformEdit As DocumentEdit
 
     Public Function BeginDocumentEdit(label As String) As DocumentEdit
         ' Returns Nothing rather than throwing while a document is being rebound, so every caller
@@ -135,12 +140,10 @@ Partial Public Class ModularMainViewModel
 
     ''' <summary>
     ''' Every edit command is disabled during export or animation preview before its own condition
-    ''' is asked. Its action runs inside one undoable edit labelled "Edit document".
+    ''' is asked. Its action opens its own labelled edit, so that label names the undo step.
     ''' </summary>
     Private Function CreateEditCommand(action As Action, Optional canExecute As Func(Of Boolean) = Nothing) As ICommand
-        Return New RelayCommand(Sub()
-                                    ExecuteDocumentEdit("Edit document", action)
-                                End Sub,
+        Return New RelayCommand(action,
                                 Function() IsEditingEnabled AndAlso
                                            CanEditContent AndAlso
                                            If(canExecute Is Nothing, True, canExecute()))
@@ -278,7 +281,10 @@ Partial Public Class ModularMainViewModel
         EditLayerStyle("Load texture image",
                        Sub()
                            _texture.Image = image
-                           _texture.ImageName = name
+                           ' A Nothing name is stored as an empty string; assigning an image also
+                           ' switches the texture effect on.
+                           _texture.ImageName = If(name, String.Empty)
+                           _texture.Enabled = True
                        End Sub,
                        AddressOf ApplyTexture,
                        NameOf(TextureImageName), NameOf(TextureEnabled), NameOf(TexturePreview))
@@ -338,10 +344,10 @@ Partial Public Class ModularMainViewModel
             Return CInt(_texture.Blend)
         End Get
         Set(value As Integer)
-            ' Only 0..3 are accepted as TextureBlendMode values. Other values are ignored.
+            ' Only 0..3 are accepted as TextureBlend values. Other values are ignored.
             If value < 0 OrElse value > 3 Then Return
             EditLayerStyle("Edit texture blend",
-                           Sub() _texture.Blend = CType(value, TextureBlendMode),
+                           Sub() _texture.Blend = CType(value, PhantomCanvas.Core.Effects.TextureBlend),
                            AddressOf ApplyTexture,
                            NameOf(TextureBlend))
         End Set
@@ -425,6 +431,8 @@ Partial Public Class ModularMainViewModel
     '================================================================================================================================================================
 #Region "Export State"
 
+    Private _exportCancellation As System.Threading.CancellationTokenSource
+
     Public ReadOnly Property IsEditingEnabled As Boolean
         Get
             Return Not _isExporting
@@ -460,7 +468,7 @@ Partial Public Class ModularMainViewModel
         Set(value As LayerBlendMode)
             ' Goes through an undoable edit, so it is ignored while rebinding, exporting or
             ' previewing.
-            ExecuteDocumentEdit("Edit active layer blend mode", Sub() _activeLayer.BlendMode = value)
+            ExecuteDocumentEdit("Edit active layer blend mode", Sub() OnActiveLayerBlendModeChanged(value))
         End Set
     End Property
 
@@ -624,6 +632,17 @@ Partial Public Class ModularMainViewModel
 #Region "Constructor"
 
     Public Sub New()
+        ' The view model builds the services it uses. Rendering starts on the GPU renderer;
+        ' RenderCurrentDocument* switch to the CPU renderer when the GPU path fails.
+        _renderingService = New RenderingService()
+        _selectionService = New SelectionService(_renderingService)
+        _transformService = New TransformService(_selectionService)
+        _documentService = New DocumentService()
+        _effectsService = New EffectsService()
+        _animationService = New AnimationService()
+        _persistenceService = New PersistenceService()
+        _animationExportService = New AnimationExportService(AddressOf CreateExportRenderer, _animationService)
+        _selectedRenderer = "GPU"
 
         TimelineViewModel = New TimelineViewModel(_animationService)
         AddHandler TimelineViewModel.AddKeyframeRequested, AddressOf OnAddKeyframeRequested
@@ -680,6 +699,8 @@ Partial Public Class ModularMainViewModel
         LayerUpCommand = CreateEditCommand(AddressOf ExecuteLayerUp, AddressOf CanMoveLayerUp)
         LayerDownCommand = CreateEditCommand(AddressOf ExecuteLayerDown, AddressOf CanMoveLayerDown)
         MoveToLayerCommand = CreateEditCommand(AddressOf ExecuteMoveToLayer, AddressOf CanMoveToLayer)
+        MoveNodeUpCommand = CreateEditCommand(Sub() MoveSelectedNodesZ(-1), Function() _currentDocument.SelectedNodes.Count > 0)
+        MoveNodeDownCommand = CreateEditCommand(Sub() MoveSelectedNodesZ(1), Function() _currentDocument.SelectedNodes.Count > 0)
 
         ' Tool switches are not document edits, so they bypass the session and stay available
         ' during export and preview.
@@ -764,7 +785,7 @@ Partial Public Class ModularMainViewModel
             Return If(_activeLayer?.Name, "")
         End Get
         Set(value As String)
-            ExecuteDocumentEdit("Edit active layer name", Sub() _activeLayer.Name = value)
+            ExecuteDocumentEdit("Edit active layer name", Sub() OnActiveLayerNameChanged(value))
         End Set
     End Property
 

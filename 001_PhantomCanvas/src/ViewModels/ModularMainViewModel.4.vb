@@ -63,14 +63,14 @@ Namespace ViewModels
                                                      ' The selection is cleared before the node is added,
                                                      ' and nothing here selects the new node.
                                                      _selectionService.Clear(_currentDocument)
-                                                     ' VectorizePolygon converts the raw vertices. The
-                                                     ' node starts with a white fill, a white stroke and
-                                                     ' a stroke width of 1.
-                                                     Dim node As New PolyCurveNode(VectorizePolygon(vertices)) With {
-                                                        .RenderColor = New ColorRgba(1, 1, 1, 1),
-                                                        .RenderStrokeColor = New ColorRgba(1, 1, 1, 1),
-                                                        .RenderStrokeWidth = 1
+                                                     ' VectorizePolygon converts the raw vertices into the
+                                                     ' node's path. The node starts with a white fill and
+                                                     ' a white stroke.
+                                                     Dim node As New PolyCurveNode() With {
+                                                        .FillColor = New ColorRgba(255, 255, 255, 255),
+                                                        .StrokeColor = New ColorRgba(255, 255, 255, 255)
                                                     }
+                                                     node.Points.AddRange(VectorizePolygon(vertices))
                                                      Dim layerIndex As Integer = -1
                                                      ' When there is no active layer, or its id matches
                                                      ' no layer, FindIndex yields -1 and the node goes to
@@ -79,17 +79,29 @@ Namespace ViewModels
                                                      ' ExecuteRemoveLayer preserves.
                                                      If _currentDocument.ActiveLayerId IsNot Nothing Then layerIndex = _currentDocument.Layers.FindIndex(Function(l) l.Id = _currentDocument.ActiveLayerId)
                                                      If layerIndex < 0 Then layerIndex = 0
-                                                     _currentDocument.Layers(layerIndex).Nodes.Add(node)
-                                                     ' With no animation track the node is added but
-                                                     ' never registered for animation.
-                                                     _currentDocument.AnimationTrack?.RegisterNode(node)
-                                                     ' The node list is changed directly, so the version
-                                                     ' bump and TouchGeometry are what mark the scene as
-                                                     ' changed.
-                                                     _currentDocument.SceneVersion += 1
+                                                     ' AddNode sets the node's layer and touches it;
+                                                     ' TouchGeometry marks the scene as changed.
+                                                     _currentDocument.Layers(layerIndex).AddNode(node)
                                                      _currentDocument.TouchGeometry()
                                                  End Sub)
         End Sub
+
+        ''' <summary>
+        ''' Turns the vertices of a closed polygon into a closed cubic path of three points per
+        ''' side: the vertex, then two handles on the edge to the next vertex, so every side stays
+        ''' straight. For example, (0,0), (30,0), (0,30) gives (0,0), (10,0), (20,0), (30,0), ...
+        ''' </summary>
+        Private Shared Function VectorizePolygon(vertices As List(Of Vec2)) As List(Of Vec2)
+            Dim points As New List(Of Vec2)(vertices.Count * 3)
+            For i = 0 To vertices.Count - 1
+                Dim a = vertices(i)
+                Dim b = vertices((i + 1) Mod vertices.Count)
+                points.Add(a)
+                points.Add(CreateVec2(a.X + (b.X - a.X) / 3.0F, a.Y + (b.Y - a.Y) / 3.0F))
+                points.Add(CreateVec2(a.X + (b.X - a.X) * 2.0F / 3.0F, a.Y + (b.Y - a.Y) * 2.0F / 3.0F))
+            Next
+            Return points
+        End Function
 
         Public Property AddCircleCommand As ICommand
         Public Property AddEllipseCommand As ICommand
@@ -243,8 +255,7 @@ Namespace ViewModels
                                                     ' The layer removed is the one at
                                                     ' _selectedLayerIndex, so the index must be in range
                                                     ' for the current Layers list.
-                                                    Dim layerId = _currentDocument.Layers(_selectedLayerIndex).Id
-                                                    _documentService.RemoveLayer(_currentDocument, layerId)
+                                                    _currentDocument.Layers.RemoveAt(_selectedLayerIndex)
                                                     ' Selection moves to the layer before the removed
                                                     ' one. For example, removing index 2 of 4 selects
                                                     ' index 1. Removing index 0 stays at 0, which is now
@@ -328,6 +339,15 @@ Namespace ViewModels
             ExecuteDocumentEdit("Moveselection nodes z", Sub() MoveNodeZ(direction))
         End Sub
 
+        ''' <summary>
+        ''' A negative direction moves the selected nodes up, toward index 0 of their layer; a
+        ''' positive one moves them down. Zero changes nothing.
+        ''' </summary>
+        Private Sub MoveNodeZ(direction As Integer)
+            If direction < 0 Then MoveSelectedNodeUp()
+            If direction > 0 Then MoveSelectedNodeDown()
+        End Sub
+
         Public Sub BeginMove(pivotX As Single, pivotY As Single)
             ' Starts a transform edit around the given pivot. The Update calls that follow go
             ' straight to the transform service until CommitTransform or CancelTransform.
@@ -392,7 +412,7 @@ Namespace ViewModels
         Private Sub ApplyCanvasQuality()
             ' Quality is re-read on every render, so toggling RenderTuning.FastMode applies from
             ' the next frame.
-            _renderingService.Quality = If(RenderTuning.FastMode, RenderQuality.Fast, RenderQuality.High)
+            _renderingService.Quality = If(RenderTuning.FastMode, RenderQuality.Interactive, RenderQuality.Final)
         End Sub
 
         Public Function RenderCurrentDocument() As UInteger()
@@ -507,19 +527,13 @@ Namespace ViewModels
         Public Property CameraX As Single
             Get
                 ' Without a document or camera the camera properties read as 0, 0, 800 x 600 and
-                ' zoom 1.
+                ' zoom 1. The setters run the On*Changed handlers inside an edit: non-finite values
+                ' are ignored, width and height stay at 1 or more and zoom stays positive.
                 Dim camera = _currentDocument?.RenderCamera
                 Return If(camera Is Nothing, 0.0F, CoreTypes.X(camera.Position))
             End Get
             Set(value As Single)
-                ExecuteDocumentEdit("Edit camera x", Sub()
-                                                         Dim camera = _currentDocument?.RenderCamera
-                                                         ' The missing-camera case is a silent no-op inside
-                                                         ' the edit, and no notification is raised.
-                                                         If camera Is Nothing Then Return
-                                                         camera.Position = CreateVec2(value, CoreTypes.Y(camera.Position))
-                                                         OnPropertyChanged("CameraX")
-                                                     End Sub)
+                ExecuteDocumentEdit("Edit camera x", Sub() OnCameraXChanged(value))
             End Set
         End Property
 
@@ -529,12 +543,7 @@ Namespace ViewModels
                 Return If(camera Is Nothing, 0.0F, CoreTypes.Y(camera.Position))
             End Get
             Set(value As Single)
-                ExecuteDocumentEdit("Edit camera y", Sub()
-                                                         Dim camera = _currentDocument?.RenderCamera
-                                                         If camera Is Nothing Then Return
-                                                         camera.Position = CreateVec2(CoreTypes.X(camera.Position), value)
-                                                         OnPropertyChanged("CameraY")
-                                                     End Sub)
+                ExecuteDocumentEdit("Edit camera y", Sub() OnCameraYChanged(value))
             End Set
         End Property
 
@@ -544,12 +553,7 @@ Namespace ViewModels
                 Return If(camera Is Nothing, 800.0F, CoreTypes.X(camera.Size))
             End Get
             Set(value As Single)
-                ExecuteDocumentEdit("Edit camera width", Sub()
-                                                             Dim camera = _currentDocument?.RenderCamera
-                                                             If camera Is Nothing Then Return
-                                                             camera.Size = CreateVec2(value, CoreTypes.Y(camera.Size))
-                                                             OnPropertyChanged("CameraWidth")
-                                                         End Sub)
+                ExecuteDocumentEdit("Edit camera width", Sub() OnCameraWidthChanged(value))
             End Set
         End Property
 
@@ -559,12 +563,7 @@ Namespace ViewModels
                 Return If(camera Is Nothing, 600.0F, CoreTypes.Y(camera.Size))
             End Get
             Set(value As Single)
-                ExecuteDocumentEdit("Edit camera height", Sub()
-                                                              Dim camera = _currentDocument?.RenderCamera
-                                                              If camera Is Nothing Then Return
-                                                              camera.Size = CreateVec2(CoreTypes.X(camera.Size), value)
-                                                              OnPropertyChanged("CameraHeight")
-                                                          End Sub)
+                ExecuteDocumentEdit("Edit camera height", Sub() OnCameraHeightChanged(value))
             End Set
         End Property
 
@@ -575,12 +574,7 @@ Namespace ViewModels
                 Return If(_currentDocument?.RenderCamera?.Zoom, 1.0F)
             End Get
             Set(value As Single)
-                ExecuteDocumentEdit("Edit camera zoom", Sub()
-                                                            Dim camera = _currentDocument?.RenderCamera
-                                                            If camera Is Nothing Then Return
-                                                            camera.Zoom = value
-                                                            OnPropertyChanged("CameraZoom")
-                                                        End Sub)
+                ExecuteDocumentEdit("Edit camera zoom", Sub() OnCameraZoomChanged(value))
             End Set
         End Property
 
@@ -590,11 +584,12 @@ Namespace ViewModels
             End Get
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit shadow enabled", Sub()
-                                                               ' The effect values live only in these view-model
-                                                               ' fields. Each setter goes through
-                                                               ' ExecuteDocumentEdit, and RefreshEffectProperties
-                                                               ' reloads them when the active layer changes.
+                                                               ' Each setter stores its field, then Update* writes
+                                                               ' the effect to the active layer, in one edit.
+                                                               ' RefreshEffectProperties reloads the fields when
+                                                               ' the active layer changes.
                                                                _shadowEnabled = value
+                                                               UpdateDropShadow()
                                                                OnPropertyChanged("ShadowEnabled")
                                                            End Sub)
             End Set
@@ -607,6 +602,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit shadow offset x", Sub()
                                                                 _shadowOffsetX = value
+                                                                UpdateDropShadow()
                                                                 OnPropertyChanged("ShadowOffsetX")
                                                             End Sub)
             End Set
@@ -619,6 +615,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit shadow offset y", Sub()
                                                                 _shadowOffsetY = value
+                                                                UpdateDropShadow()
                                                                 OnPropertyChanged("ShadowOffsetY")
                                                             End Sub)
             End Set
@@ -631,6 +628,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit shadow softness", Sub()
                                                                 _shadowSoftness = value
+                                                                UpdateDropShadow()
                                                                 OnPropertyChanged("ShadowSoftness")
                                                             End Sub)
             End Set
@@ -643,6 +641,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit shadow opacity", Sub()
                                                                _shadowOpacity = value
+                                                               UpdateDropShadow()
                                                                OnPropertyChanged("ShadowOpacity")
                                                            End Sub)
             End Set
@@ -655,6 +654,7 @@ Namespace ViewModels
             Set(value As ColorRgba)
                 ExecuteDocumentEdit("Edit shadow color", Sub()
                                                              _shadowColor = value
+                                                             UpdateDropShadow()
                                                              OnPropertyChanged("ShadowColor")
                                                          End Sub)
             End Set
@@ -667,6 +667,7 @@ Namespace ViewModels
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit glow enabled", Sub()
                                                              _glowEnabled = value
+                                                             UpdateOuterGlow()
                                                              OnPropertyChanged("GlowEnabled")
                                                          End Sub)
             End Set
@@ -679,6 +680,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit glow width", Sub()
                                                            _glowWidth = value
+                                                           UpdateOuterGlow()
                                                            OnPropertyChanged("GlowWidth")
                                                        End Sub)
             End Set
@@ -691,6 +693,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit glow intensity", Sub()
                                                                _glowIntensity = value
+                                                               UpdateOuterGlow()
                                                                OnPropertyChanged("GlowIntensity")
                                                            End Sub)
             End Set
@@ -703,6 +706,7 @@ Namespace ViewModels
             Set(value As ColorRgba)
                 ExecuteDocumentEdit("Edit glow color", Sub()
                                                            _glowColor = value
+                                                           UpdateOuterGlow()
                                                            OnPropertyChanged("GlowColor")
                                                        End Sub)
             End Set
@@ -715,6 +719,7 @@ Namespace ViewModels
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit inner glow enabled", Sub()
                                                                    _innerGlowEnabled = value
+                                                                   UpdateInnerGlow()
                                                                    OnPropertyChanged("InnerGlowEnabled")
                                                                End Sub)
             End Set
@@ -727,6 +732,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner glow width", Sub()
                                                                  _innerGlowWidth = value
+                                                                 UpdateInnerGlow()
                                                                  OnPropertyChanged("InnerGlowWidth")
                                                              End Sub)
             End Set
@@ -739,6 +745,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner glow intensity", Sub()
                                                                      _innerGlowIntensity = value
+                                                                     UpdateInnerGlow()
                                                                      OnPropertyChanged("InnerGlowIntensity")
                                                                  End Sub)
             End Set
@@ -751,6 +758,7 @@ Namespace ViewModels
             Set(value As ColorRgba)
                 ExecuteDocumentEdit("Edit inner glow color", Sub()
                                                                  _innerGlowColor = value
+                                                                 UpdateInnerGlow()
                                                                  OnPropertyChanged("InnerGlowColor")
                                                              End Sub)
             End Set
@@ -763,6 +771,7 @@ Namespace ViewModels
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit inner shadow enabled", Sub()
                                                                      _innerShadowEnabled = value
+                                                                     UpdateInnerShadow()
                                                                      OnPropertyChanged("InnerShadowEnabled")
                                                                  End Sub)
             End Set
@@ -775,6 +784,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner shadow offset x", Sub()
                                                                       _innerShadowOffsetX = value
+                                                                      UpdateInnerShadow()
                                                                       OnPropertyChanged("InnerShadowOffsetX")
                                                                   End Sub)
             End Set
@@ -787,6 +797,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner shadow offset y", Sub()
                                                                       _innerShadowOffsetY = value
+                                                                      UpdateInnerShadow()
                                                                       OnPropertyChanged("InnerShadowOffsetY")
                                                                   End Sub)
             End Set
@@ -799,6 +810,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner shadow softness", Sub()
                                                                       _innerShadowSoftness = value
+                                                                      UpdateInnerShadow()
                                                                       OnPropertyChanged("InnerShadowSoftness")
                                                                   End Sub)
             End Set
@@ -811,6 +823,7 @@ Namespace ViewModels
             Set(value As Single)
                 ExecuteDocumentEdit("Edit inner shadow opacity", Sub()
                                                                      _innerShadowOpacity = value
+                                                                     UpdateInnerShadow()
                                                                      OnPropertyChanged("InnerShadowOpacity")
                                                                  End Sub)
             End Set
@@ -823,6 +836,7 @@ Namespace ViewModels
             Set(value As ColorRgba)
                 ExecuteDocumentEdit("Edit inner shadow color", Sub()
                                                                    _innerShadowColor = value
+                                                                   UpdateInnerShadow()
                                                                    OnPropertyChanged("InnerShadowColor")
                                                                End Sub)
             End Set

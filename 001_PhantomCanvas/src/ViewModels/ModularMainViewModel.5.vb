@@ -13,6 +13,9 @@ Namespace ViewModels
     Partial Public Class ModularMainViewModel
         Implements System.ComponentModel.INotifyPropertyChanged
 
+        Private _persistenceService As IPersistenceService
+        Private _animationExportService As IAnimationExportService
+
         ''' <summary>
         ''' A separate rendering service is built for export, so exporting never swaps the renderer
         ''' of the live view. Only "CPU", in any letter case, selects the CPU renderer; any other
@@ -52,6 +55,8 @@ Namespace ViewModels
         End Sub
 
         Public Property ExportAuthorizer As Func(Of Boolean)
+
+        Private Const ExportNotLicensedMessage As String = "Exporting needs an activated licence. You can keep editing and saving projects without one."
 
         Private Function IsExportAuthorized() As Boolean
             Return ExportAuthorizer Is Nothing OrElse ExportAuthorizer.Invoke()
@@ -138,15 +143,10 @@ Namespace ViewModels
             End If
             ExecuteDocumentEdit("Import SVG",
                 Sub()
+                    ' The importer has already put each node in its layer, so each layer is
+                    ' added once with its nodes.
                     For Each layer In result.Layers
                         _currentDocument.Layers.Add(layer)
-                        Dim j As Integer = 0
-                        While j < layer.Nodes.Count
-                            ' Each layer is added to the document before its nodes are registered
-                            ' under its Id, and nodes are registered in their original order.
-                            _currentDocument.AddNodeToLayer(layer.Id, layer.Nodes(j))
-                            j += 1
-                        End While
                     Next
                     ' The first imported layer becomes active; backing fields are written
                     ' directly, so the change notifications below are raised by hand.
@@ -187,8 +187,7 @@ Namespace ViewModels
 
         Public Sub AddRegularPolygon(sides As Integer, radius As Single)
             ExecuteDocumentEdit("Add regular polygon",
-                Sub()
-                End Sub)
+                Sub() CreatePolygon(sides, radius))
         End Sub
 
         Private Sub UpdateDropShadow()
@@ -367,7 +366,15 @@ Namespace ViewModels
             Return sum / selected.Count
         End Function
 
+        ''' <summary>
+        ''' Drops selected ids whose nodes are gone, as after removing a layer, and announces the
+        ''' selection again.
+        ''' </summary>
         Public Sub RefreshSelection()
+            For Each id In _currentDocument.SelectedNodes.Where(Function(s) _currentDocument.FindNode(s) Is Nothing).ToList()
+                _currentDocument.SelectedNodes.Remove(id)
+            Next
+            OnPropertyChanged(NameOf(SelectedNodes))
         End Sub
 
         Public Property SelectedName As String
@@ -378,8 +385,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As String)
                 ExecuteDocumentEdit("Edit selection name",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedName(value))
             End Set
         End Property
 
@@ -398,8 +404,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection pos x",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedPositionX(value))
             End Set
         End Property
 
@@ -410,8 +415,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection pos y",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedPositionY(value))
             End Set
         End Property
 
@@ -427,8 +431,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection width",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedWidth(value))
             End Set
         End Property
 
@@ -444,8 +447,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection height",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedHeight(value))
             End Set
         End Property
 
@@ -461,8 +463,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection radius",
-                    Sub()
-                    End Sub)
+                    Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing))
             End Set
         End Property
 
@@ -476,10 +477,11 @@ Namespace ViewModels
             End Get
             Set(ByVal value As String)
                 ExecuteDocumentEdit("Edit selection text",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedText(value))
             End Set
         End Property
+
+        Private _supportedFonts As ObservableCollection(Of String)
 
         Public ReadOnly Property SupportedFonts As ObservableCollection(Of String)
             Get
@@ -501,8 +503,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As String)
                 ExecuteDocumentEdit("Edit selection font name",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedFontName(value))
             End Set
         End Property
 
@@ -517,8 +518,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection letter spacing",
-                    Sub()
-                    End Sub)
+                    Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, letterSpacing:=value))
             End Set
         End Property
 
@@ -534,8 +534,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Boolean)
                 ExecuteDocumentEdit("Edit selection text fill enabled",
-                    Sub()
-                    End Sub)
+                    Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, fillEnabled:=value))
             End Set
         End Property
 
@@ -546,8 +545,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection smoothing",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedSmoothing(value))
             End Set
         End Property
 
@@ -558,8 +556,7 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection carve offset",
-                    Sub()
-                    End Sub)
+                    Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing))
             End Set
         End Property
 
@@ -571,9 +568,18 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Boolean)
                 ExecuteDocumentEdit("Edit selection stroke enabled",
-                    Sub()
-                    End Sub)
+                    Sub() SetSelectedStrokeEnabled(value))
             End Set
+        End Property
+
+        ''' <summary>The stroke width of a Bezier or brush stroke, which is its thickness; other nodes read 0.</summary>
+        Public ReadOnly Property SelectedStrokeWidth As Single
+            Get
+                Dim node = GetFirstSelectedNode()
+                If TypeOf node Is BezierNode Then Return CType(node, BezierNode).Thickness
+                If TypeOf node Is StrokeNode Then Return CType(node, StrokeNode).Thickness
+                Return 0.0F
+            End Get
         End Property
 
         Public Property SelectedOpacity As Single
@@ -586,16 +592,9 @@ Namespace ViewModels
             End Get
             Set(ByVal value As Single)
                 ExecuteDocumentEdit("Edit selection opacity",
-                    Sub()
-                    End Sub)
+                    Sub() SetOpacity(value))
             End Set
         End Property
-
-        Private Sub SetSelectedOpacity(opacity As Single)
-            ExecuteDocumentEdit("Setselection opacity",
-                Sub()
-                End Sub)
-        End Sub
 
         Private Function GetFirstBlendMode() As BlendMode
             Dim node = GetFirstSelectedNode()
@@ -604,20 +603,13 @@ Namespace ViewModels
             Return If(node Is Nothing, BlendMode.Union, node.BlendMode)
         End Function
 
-        Private Sub SetBlendModeForSelection(mode As BlendMode)
-            ExecuteDocumentEdit("Set blend mode for selection",
-                Sub()
-                End Sub)
-        End Sub
-
         Public Property IsOpUnion As Boolean
             Get
                 Return GetFirstBlendMode() = BlendMode.Union
             End Get
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit is op union",
-                    Sub()
-                    End Sub)
+                    Sub() SetOpUnion(value))
             End Set
         End Property
 
@@ -627,8 +619,7 @@ Namespace ViewModels
             End Get
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit is op intersect",
-                    Sub()
-                    End Sub)
+                    Sub() SetOpIntersect(value))
             End Set
         End Property
 
@@ -638,8 +629,7 @@ Namespace ViewModels
             End Get
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit is op subtract",
-                    Sub()
-                    End Sub)
+                    Sub() SetOpSubtract(value))
             End Set
         End Property
 
@@ -649,14 +639,53 @@ Namespace ViewModels
             End Get
             Set(value As Boolean)
                 ExecuteDocumentEdit("Edit is op carve",
-                    Sub()
-                    End Sub)
+                    Sub() SetOpCarve(value))
             End Set
         End Property
 
-        Public Sub UpdateSelectedProperties(name As String, pos As [Vec2]?, width As Single?, height As Single?, radius As Single?, blendOp As Integer?, carveOffset As Single?, smoothing As Single?, strokeEnabled As Boolean?, Optional text As String = Nothing, Optional letterSpacing As Single? = Nothing, Optional fontName As String = Nothing, Optional fillEnabled As Boolean? = Nothing)
+        ''' <summary>
+        ''' Writes each given value to every selected node through the document service; Nothing
+        ''' leaves that property as it is, and a property the node lacks is skipped. Sizes follow the
+        ''' read-outs above: width and height are a rect's or capsule's size, an ellipse's diameters
+        ''' and a Bezier's thickness (height); radius is a circle's radius, an annulus's outer radius
+        ''' or a text's font size; the stroke width is a Bezier's or brush stroke's thickness.
+        ''' </summary>
+        Public Sub UpdateSelectedProperties(name As String, pos As [Vec2]?, width As Single?, height As Single?, radius As Single?, blendOp As Integer?, carveOffset As Single?, smoothing As Single?, strokeEnabled As Boolean?, Optional text As String = Nothing, Optional letterSpacing As Single? = Nothing, Optional fontName As String = Nothing, Optional fillEnabled As Boolean? = Nothing, Optional rotation As Single? = Nothing, Optional strokeWidth As Single? = Nothing)
             ExecuteDocumentEdit("Updateselection properties",
                 Sub()
+                    Dim doc = _currentDocument
+                    For Each node In _selectionService.GetSelected(doc).ToList()
+                        Dim id = node.Id
+                        Dim update = Sub(propertyName As String, value As Object)
+                                         If value IsNot Nothing Then _documentService.UpdateNodeProperty(doc, id, propertyName, value)
+                                     End Sub
+                        update("Name", name)
+                        If pos.HasValue Then _documentService.SetNodePosition(doc, id, pos.Value)
+                        If rotation.HasValue Then _documentService.SetNodeRotation(doc, id, rotation.Value)
+                        If TypeOf node Is EllipseNode AndAlso (width.HasValue OrElse height.HasValue) Then
+                            Dim radii = CType(node, EllipseNode).Radii
+                            update("Radii", New Vec2(If(width / 2.0F, radii.X), If(height / 2.0F, radii.Y)))
+                        ElseIf (TypeOf node Is RectNode OrElse TypeOf node Is CapsuleNode) AndAlso (width.HasValue OrElse height.HasValue) Then
+                            Dim size = If(TypeOf node Is RectNode, CType(node, RectNode).Size, CType(node, CapsuleNode).Size)
+                            update("Size", New Vec2(If(width, size.X), If(height, size.Y)))
+                        ElseIf TypeOf node Is BezierNode Then
+                            update("Thickness", height)
+                        End If
+                        update(If(TypeOf node Is CircleNode, "Radius", If(TypeOf node Is AnnulusNode, "OuterRadius", "FontSize")), radius)
+                        If blendOp.HasValue Then update("BlendMode", CType(blendOp.Value, BlendMode))
+                        update("CarveOffset", carveOffset)
+                        update("Smoothing", smoothing)
+                        update("StrokeEnabled", strokeEnabled)
+                        update("Text", text)
+                        update("LetterSpacing", letterSpacing)
+                        update("FontName", fontName)
+                        update("FillEnabled", fillEnabled)
+                        update("Thickness", strokeWidth)
+                        doc.FindLayer(node.LayerId)?.Touch()
+                    Next
+                    doc.TouchGeometry()
+                    OnPropertyChanged(NameOf(SelectedNodes))
+                    RaiseSelectedPropertiesChanged()
                 End Sub)
         End Sub
 

@@ -72,6 +72,7 @@ Partial Public Class ModularMainViewModel
         OnPropertyChanged(NameOf(SelectedSmoothing))
         OnPropertyChanged(NameOf(SelectedCarveOffset))
         OnPropertyChanged(NameOf(SelectedStrokeEnabled))
+        OnPropertyChanged(NameOf(SelectedStrokeWidth))
         OnPropertyChanged(NameOf(SelectedOpacity))
         OnPropertyChanged(NameOf(IsOpUnion))
         OnPropertyChanged(NameOf(IsOpIntersect))
@@ -170,7 +171,7 @@ Partial Public Class ModularMainViewModel
     Public Sub MoveControlPoint(nodeId As Guid, index As Integer, deltaWorld As Vec2)
         ExecuteDocumentEdit("Move control point",
             Sub()
-                Dim node = _currentDocument.GetNode(nodeId)
+                Dim node = _currentDocument.FindNode(nodeId)
                 If node Is Nothing Then Return
 
                 If TypeOf node Is BezierNode Then
@@ -294,13 +295,13 @@ Partial Public Class ModularMainViewModel
                 OnPropertyChanged()
                 ' CommandManager only requeries on input events, so a programmatic change needs
                 ' this to refresh CanExecute states.
-                CommandManager.InvalidateRequerySuggested()
+                RequeryCommands()
             End If
         End Set
     End Property
 
     Private Sub RequeryCommands()
-        CommandManager.InvalidateRequerySuggested()
+        RelayCommand.RequeryAll()
     End Sub
 
     Private Sub OnAddKeyframeRequested(sender As Object, e As EventArgs)
@@ -416,7 +417,7 @@ Partial Public Class ModularMainViewModel
         ' The active layer is set before PlaceAddedNodes so the new node lands on it. With no
         ' active layer, the id is Nothing.
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreateRect(GenerateId("Rect"), cx, cy, 100, 100)))
+        PlaceAddedNodes(Sub() _documentService.AddRectangle(_currentDocument, New Vec2(cx, cy), New Vec2(100, 100)))
         OnPropertyChanged(NameOf(Layers))
         OnPropertyChanged(NameOf(SelectedNodes))
         RaiseSelectedPropertiesChanged()
@@ -426,7 +427,7 @@ Partial Public Class ModularMainViewModel
         Dim cx = CoreTypes.X(_currentDocument.ViewportOffset)
         Dim cy = CoreTypes.Y(_currentDocument.ViewportOffset)
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreateCircle(GenerateId("Circle"), cx, cy, 50)))
+        PlaceAddedNodes(Sub() _documentService.AddCircle(_currentDocument, New Vec2(cx, cy), 50))
         OnPropertyChanged(NameOf(Layers))
         OnPropertyChanged(NameOf(SelectedNodes))
         RaiseSelectedPropertiesChanged()
@@ -436,30 +437,21 @@ Partial Public Class ModularMainViewModel
         Dim cx = CoreTypes.X(_currentDocument.ViewportOffset)
         Dim cy = CoreTypes.Y(_currentDocument.ViewportOffset)
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreateEllipse(GenerateId("Ellipse"), cx, cy, 0, 0, 60, 40)))
+        PlaceAddedNodes(Sub() _documentService.AddEllipse(_currentDocument, New Vec2(cx, cy), New Vec2(60, 40)))
         OnPropertyChanged(NameOf(Layers))
         OnPropertyChanged(NameOf(SelectedNodes))
         RaiseSelectedPropertiesChanged()
     End Sub
 
     Private Sub OnAddTriangle()
-        Dim cx = CoreTypes.X(_currentDocument.ViewportOffset)
-        Dim cy = CoreTypes.Y(_currentDocument.ViewportOffset)
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreatePolygon(GenerateId("Triangle"), cx, cy, CoreTypes.CenteredTriangle(100))))
-        OnPropertyChanged(NameOf(Layers))
-        OnPropertyChanged(NameOf(SelectedNodes))
-        RaiseSelectedPropertiesChanged()
+        ' A triangle is the regular polygon with three sides, 100 across, at the viewport offset.
+        CreatePolygon(3, 50)
     End Sub
 
     Private Sub OnAddPentagon()
-        Dim cx = CoreTypes.X(_currentDocument.ViewportOffset)
-        Dim cy = CoreTypes.Y(_currentDocument.ViewportOffset)
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreatePolygon(GenerateId("Pentagon"), cx, cy, CoreTypes.CenteredPentagon(100))))
-        OnPropertyChanged(NameOf(Layers))
-        OnPropertyChanged(NameOf(SelectedNodes))
-        RaiseSelectedPropertiesChanged()
+        CreatePolygon(5, 50)
     End Sub
 
     Private Sub OnAddCircle12()
@@ -487,7 +479,7 @@ Partial Public Class ModularMainViewModel
             New Vec2(radius, -kappa)
         }
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreatePolyCurve(GenerateId("Circle12"), pentagonCenter, circlePoints)))
+        PlaceAddedNodes(Sub() _documentService.AddPolyCurveNode(_currentDocument, pentagonCenter, circlePoints))
     End Sub
 
     Private Sub OnAddRect12()
@@ -496,7 +488,7 @@ Partial Public Class ModularMainViewModel
         _currentDocument.ActiveLayerId = _activeLayer?.Id
         ' The template is copied into a new list so edits to this node's points leave
         ' RectTemplates.Rect12 untouched.
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreatePolyCurve(GenerateId("Rect12"), cx, cy, New List(Of Vec2)(RectTemplates.Rect12))))
+        PlaceAddedNodes(Sub() _documentService.AddPolyCurveNode(_currentDocument, New Vec2(cx, cy), New List(Of Vec2)(RectTemplates.Rect12)))
         OnPropertyChanged(NameOf(Layers))
         OnPropertyChanged(NameOf(SelectedNodes))
         RaiseSelectedPropertiesChanged()
@@ -510,7 +502,7 @@ Partial Public Class ModularMainViewModel
         Dim text = InputBox("Enter text:", "Add Text", "Text")
         If String.IsNullOrWhiteSpace(text) Then Return
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() AddNode(NodeFactory.CreateText(GenerateId("Text"), cx, cy, text)))
+        PlaceAddedNodes(Sub() _documentService.AddText(_currentDocument, New Vec2(cx, cy), text))
         OnPropertyChanged(NameOf(Layers))
         OnPropertyChanged(NameOf(SelectedNodes))
         RaiseSelectedPropertiesChanged()
@@ -518,7 +510,7 @@ Partial Public Class ModularMainViewModel
 
     Private Sub OnRemoveLayer()
         If Not CanRemoveLayer() Then Return
-        _currentDocument.RemoveLayer(_activeLayer.Id)
+        _currentDocument.Layers.Remove(_activeLayer)
         ' Clamps the index before it is used to read Layers. For example, with three layers and
         ' index 2, removing one leaves count 2 and index 1.
         If _selectedLayerIndex >= _currentDocument.Layers.Count Then
@@ -538,7 +530,7 @@ Partial Public Class ModularMainViewModel
         RequeryCommands()
     End Sub
 
-    Private Sub OnAnimationExportProgress(ByVal value As Single)
+    Private Sub ApplyExportProgress(ByVal value As Single)
         ' Progress arriving after the export has stopped is dropped so it cannot overwrite the
         ' final status.
         If Not _isExporting Then Return

@@ -123,17 +123,6 @@ Namespace ViewModels
                           End Sub)
         End Sub
 
-        Public Sub SetTextureImage(textureImage As ImageTexture, imageName As String)
-            RunOnUiThread(Sub()
-                              _texture.Image = textureImage
-                              ' A Nothing name is stored as an empty string, so ImageName itself
-                              ' is never Nothing.
-                              _texture.ImageName = If(imageName, String.Empty)
-                              ' Assigning an image also switches the texture effect on, so a
-                              ' separate enable step is not needed.
-                              DirectCast(_texture, LayerEffect).Enabled = True
-                          End Sub)
-        End Sub
 
         Private Sub OnTextureFitChanged(value As Integer)
             RunOnUiThread(Sub()
@@ -596,9 +585,76 @@ Namespace ViewModels
             Return result
         End Function
 
+        ''' <summary>
+        ''' Runs the action on the UI thread: at once when called there, or when no WPF application
+        ''' is running (as in tests); from another thread it is queued to the UI thread.
+        ''' </summary>
+        Private Sub RunOnUiThread(action As Action)
+            If RelayCommand.WpfLoaded() AndAlso QueueOnUiThread(action) Then Return
+            action()
+        End Sub
+
+        ''' <summary>
+        ''' Kept apart from RunOnUiThread so that a host without WPF never loads it. Returns False
+        ''' when the caller is already on the UI thread or there is no application.
+        ''' </summary>
+        <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+        Private Shared Function QueueOnUiThread(action As Action) As Boolean
+            Dim app = System.Windows.Application.Current
+            If app Is Nothing OrElse app.Dispatcher.CheckAccess() Then Return False
+            app.Dispatcher.BeginInvoke(action)
+            Return True
+        End Function
+
 #End Region
 
 #Region "Page Shapes"
+        ''' <summary>
+        ''' The add commands put each new shape at the viewport offset, in the active layer or the
+        ''' isolated group, with the sizes of the point-based adds below.
+        ''' </summary>
+        Private Sub AddShapeAtViewport(add As Action(Of Vec2))
+            Dim position = _currentDocument.ViewportOffset
+            _currentDocument.ActiveLayerId = _activeLayer?.Id
+            PlaceAddedNodes(Sub() add(position))
+            OnPropertyChanged(NameOf(Layers))
+            OnPropertyChanged(NameOf(SelectedNodes))
+            RaiseSelectedPropertiesChanged()
+        End Sub
+
+        Private Sub AddCircle()
+            AddShapeAtViewport(Sub(p) _documentService.AddCircle(_currentDocument, p, 50.0F))
+        End Sub
+
+        Private Sub AddEllipse()
+            AddShapeAtViewport(Sub(p) _documentService.AddEllipse(_currentDocument, p, CoreTypes.CreateVec2(60.0F, 40.0F)))
+        End Sub
+
+        Private Sub AddCapsule()
+            AddShapeAtViewport(Sub(p) _documentService.AddCapsule(_currentDocument, p, CoreTypes.CreateVec2(120.0F, 28.0F)))
+        End Sub
+
+        Private Sub AddAnnulus()
+            AddShapeAtViewport(Sub(p) _documentService.AddAnnulus(_currentDocument, p, 60.0F, 32.0F))
+        End Sub
+
+        Private Sub AddRect()
+            AddShapeAtViewport(Sub(p) _documentService.AddRectangle(_currentDocument, p, CoreTypes.CreateVec2(100.0F, 80.0F), 0.0F))
+        End Sub
+
+        ''' <summary>Adds a closed path in the shape of the 100 by 100 rectangle template.</summary>
+        Private Sub AddPolyCurve()
+            AddShapeAtViewport(Sub(p) _documentService.AddPolyCurveNode(_currentDocument, p, New List(Of Vec2)(RectTemplates.Rect12)))
+        End Sub
+
+        Private Sub AddBezier()
+            AddShapeAtViewport(Sub(p) _documentService.AddBezier(_currentDocument, p, CoreTypes.CreateVec2(-50, 0), CoreTypes.CreateVec2(0, 50), CoreTypes.CreateVec2(50, 0), 10))
+        End Sub
+
+        Private Sub AddText()
+            AddShapeAtViewport(Sub(p) _documentService.AddText(_currentDocument, p, "Text", 50))
+        End Sub
+
         ''' <summary>
         ''' Adds an ellipse at the point with a fixed 60 by 40 size. None of these preset adds marks
         ''' the document dirty or raises property changes.

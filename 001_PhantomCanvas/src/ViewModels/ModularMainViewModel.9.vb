@@ -125,7 +125,7 @@ Namespace ViewModels
     .Position = offset,
     .Sides = sideCount,
     .Radius = r,
-    .BlendMode = BlendMode.Add,
+    .BlendMode = BlendMode.Union,
     .FillColor = New ColorRgba(_brushColor.R, _brushColor.G, _brushColor.B, 255),
     .StrokeEnabled = False
 }
@@ -170,6 +170,13 @@ Namespace ViewModels
 #End Region
 
 #Region "Property Setters"
+        ''' <summary>
+        ''' Runs a selection change from the setters below on the UI thread, as one undo step.
+        ''' </summary>
+        Private Sub ModflyUI(action As Action)
+            RunOnUiThread(Sub() ExecuteDocumentEdit("Edit selection", action))
+        End Sub
+
         Public Sub SetSelectedName(name As String)
             ModflyUI(Sub()
                          ' A blank or whitespace-only name leaves the selection's names unchanged.
@@ -204,15 +211,15 @@ Namespace ViewModels
         End Sub
 
         Public Sub SetSelectedRotation(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, rotation:=value))
         End Sub
 
         Public Sub SetSelectedWidth(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedHeight(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedText(text As String)
@@ -227,17 +234,18 @@ Namespace ViewModels
         End Sub
 
         Public Sub SetSelectedFontSize(size As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, size, Nothing, Nothing))
+            ' A text node's font size is its radius value.
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, size, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedSmoothingFlag(enabled As Boolean)
             ' In Visual Basic, CSng(True) is -1 and CSng(False) is 0. This value goes into the
             ' same argument slot as SetSelectedSmoothing.
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CSng(enabled), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CSng(enabled), Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedSmoothing(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedStrokeEnabled(enabled As Boolean)
@@ -248,7 +256,7 @@ Namespace ViewModels
 
 #Region "Color and Line Style"
         Public Sub SetSelectedStrokeWidth(width As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, width, Nothing, Nothing, Nothing, Nothing, Nothing))
+            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, strokeWidth:=width))
             OnPropertyChanged(NameOf(SelectedStrokeWidth))
         End Sub
 
@@ -316,15 +324,13 @@ Namespace ViewModels
 #Region "Grouping"
         Public Sub SetOpUnion(isChecked As Boolean)
             If Not isChecked Then Return ' Ignore unchecking individual radio buttons
-            ' Union maps to BlendMode.Add.
-            SetBlendModeForSelection(BlendMode.Add)
+            SetBlendModeForSelection(BlendMode.Union)
         End Sub
 
         Public Sub SetOpIntersect(isChecked As Boolean)
             ' Only the checked button applies its mode, as in SetOpUnion.
             If Not isChecked Then Return
-            ' Intersect maps to BlendMode.Intersection.
-            SetBlendModeForSelection(BlendMode.Intersection)
+            SetBlendModeForSelection(BlendMode.Intersect)
         End Sub
 
         Public Sub SetOpSubtract(isChecked As Boolean)
@@ -334,8 +340,7 @@ Namespace ViewModels
 
         Public Sub SetOpCarve(isChecked As Boolean)
             If Not isChecked Then Return
-            ' Carve maps to BlendMode.LuminanceMask.
-            SetBlendModeForSelection(BlendMode.LuminanceMask)
+            SetBlendModeForSelection(BlendMode.Carve)
         End Sub
 #End Region
 

@@ -53,10 +53,10 @@ Namespace ViewModels
             AlignTopCommand = AlignmentCommand(ObjectAlignment.Top, "Align top")
             AlignCenterYCommand = AlignmentCommand(ObjectAlignment.CenterY, "Align vertical centers")
             AlignBottomCommand = AlignmentCommand(ObjectAlignment.Bottom, "Align bottom")
-            DistributeCentersXCommand = DistributionCommand(ObjectDistribution.CenterX, "Distribute horizontal centers")
-            DistributeCentersYCommand = DistributionCommand(ObjectDistribution.CenterY, "Distribute vertical centers")
-            DistributeGapsXCommand = DistributionCommand(ObjectDistribution.GapX, "Distribute horizontal gaps")
-            DistributeGapsYCommand = DistributionCommand(ObjectDistribution.GapY, "Distribute vertical gaps")
+            DistributeCentersXCommand = DistributionCommand(ObjectDistribution.HorizontalCenters, "Distribute horizontal centers")
+            DistributeCentersYCommand = DistributionCommand(ObjectDistribution.VerticalCenters, "Distribute vertical centers")
+            DistributeGapsXCommand = DistributionCommand(ObjectDistribution.HorizontalGaps, "Distribute horizontal gaps")
+            DistributeGapsYCommand = DistributionCommand(ObjectDistribution.VerticalGaps, "Distribute vertical gaps")
             ' Group is enabled for any non-empty selection, including a single node; Ungroup needs
             ' at least one selected GroupNode.
             GroupCommand = CreateEditCommand(AddressOf ExecuteGroup, Function() _currentDocument IsNot Nothing AndAlso _currentDocument.SelectedNodes.Count > 0)
@@ -74,11 +74,21 @@ Namespace ViewModels
             Return _currentDocument.GetSelectedNodes().Where(Function(n) TypeOf n Is GroupNode).Select(Function(n) n.Id).ToList()
         End Function
 
+        ''' <summary>The selected ids, each once, as the grouping service takes them.</summary>
+        Private Function DedupGroupingSelection(doc As Document) As List(Of Guid)
+            Return doc.SelectedNodes.Distinct().ToList()
+        End Function
+
+        ''' <summary>The ids of the selected groups, each once.</summary>
+        Private Function DedupUngroupingSelection(doc As Document) As List(Of Guid)
+            Return doc.GetSelectedNodes().OfType(Of GroupNode)().Select(Function(g) g.Id).Distinct().ToList()
+        End Function
+
         Private Sub ExecuteGroup()
             ' ToList copies the ids before the edit starts, so the action groups the selection as
             ' it stood when the command ran, whatever grouping later does to SelectedNodes.
             Dim selectedNodeIds = _currentDocument.SelectedNodes.ToList()
-            ApplyStructureEdit("Group", Sub() _currentDocument.GroupNodes(selectedNodeIds))
+            ApplyStructureEdit("Group", Sub() GroupingService.Group(_currentDocument, selectedNodeIds))
         End Sub
 
         Private Sub ExecuteUngroup()
@@ -87,7 +97,7 @@ Namespace ViewModels
             Dim groupIds = SelectedGroupIds()
             ApplyStructureEdit("Ungroup", Sub()
                                               For Each groupId In groupIds
-                                                  _currentDocument.UngroupNode(groupId)
+                                                  GroupingService.Ungroup(_currentDocument, groupId)
                                               Next
                                           End Sub)
         End Sub
@@ -138,8 +148,8 @@ Namespace ViewModels
                 If Not CanEditContent Then Return "Choose Edit base before arranging artwork."
                 ' A selection problem always wins over the last result message; with no problem
                 ' and no stored result, the generic guidance is shown.
-                Return If(ObjectLayoutService.GetSelectionProblem(_currentDocument,
-                    If(_alignToCamera, ObjectLayoutService.LayoutTarget.Camera, ObjectLayoutService.LayoutTarget.Selection)),
+                ' The minimum count names the target: 1 object against the camera, 2 against each other.
+                Return If(ObjectLayoutService.GetSelectionProblem(_currentDocument, If(_alignToCamera, 1, 2)),
                     If(_arrangeStatus, "Align object bounds to the selection or export camera. Distribution requires 3 objects; effects are excluded."))
             End Get
         End Property
@@ -167,16 +177,15 @@ Namespace ViewModels
         Private Function AlignmentCommand(mode As ObjectAlignment, label As String) As ICommand
             ' CanExecute asks about the same target as ArrangeHint, so a button is enabled exactly
             ' when the hint reports no problem for it.
-            Return CreateEditCommand(Sub() ApplyArrangement(label, Function() ObjectLayoutService.AlignSelectedNodes(_currentDocument, mode, _alignToCamera)),
-                Function() ObjectLayoutService.GetSelectionProblem(_currentDocument,
-                    If(_alignToCamera, ObjectLayoutService.LayoutTarget.Camera, ObjectLayoutService.LayoutTarget.Selection)) Is Nothing)
+            Return CreateEditCommand(Sub() ApplyArrangement(label, Function() ObjectLayoutService.Align(_currentDocument, mode, _alignToCamera)),
+                Function() ObjectLayoutService.GetSelectionProblem(_currentDocument, If(_alignToCamera, 1, 2)) Is Nothing)
         End Function
 
         Private Function DistributionCommand(mode As ObjectDistribution, label As String) As ICommand
-            ' Distribution always checks the Distribution target and ignores AlignToCamera;
-            ' DistributeSelectedNodes is not given the camera flag.
-            Return CreateEditCommand(Sub() ApplyArrangement(label, Function() ObjectLayoutService.DistributeSelectedNodes(_currentDocument, mode)),
-                Function() ObjectLayoutService.GetSelectionProblem(_currentDocument, ObjectLayoutService.LayoutTarget.Distribution) Is Nothing)
+            ' Distribution always needs 3 objects and ignores AlignToCamera; Distribute is not
+            ' given the camera flag.
+            Return CreateEditCommand(Sub() ApplyArrangement(label, Function() ObjectLayoutService.Distribute(_currentDocument, mode)),
+                Function() ObjectLayoutService.GetSelectionProblem(_currentDocument, 3) Is Nothing)
         End Function
 
         Private Sub ApplyArrangement(label As String, action As Func(Of Boolean))

@@ -11,6 +11,9 @@ End Enum
 Partial Public Class RelayCommand
     Implements ICommand
 
+    Private ReadOnly _execute As Action
+    Private ReadOnly _canExecute As Func(Of Boolean)
+
     Public Sub New(execute As Action, Optional canExecute As Func(Of Boolean) = Nothing)
         _execute = execute
         _canExecute = canExecute
@@ -42,6 +45,24 @@ Partial Public Class RelayCommand
 
     Public Sub RaiseCanExecuteChanged()
         ' This asks WPF to re-query every command on RequerySuggested, not only this one.
+        CommandManager.InvalidateRequerySuggested()
+    End Sub
+
+    ''' <summary>
+    ''' True once WPF is loaded in the process, as in the running app. A host without WPF (the
+    ''' tests on Linux) never loads it, so the helpers below skip the WPF step there.
+    ''' </summary>
+    Friend Shared Function WpfLoaded() As Boolean
+        Return Array.Exists(AppDomain.CurrentDomain.GetAssemblies(), Function(a) a.FullName.StartsWith("PresentationFramework,", StringComparison.Ordinal))
+    End Function
+
+    ''' <summary>Asks WPF to re-query every command, where WPF is loaded.</summary>
+    Friend Shared Sub RequeryAll()
+        If WpfLoaded() Then InvalidateRequery()
+    End Sub
+
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Sub InvalidateRequery()
         CommandManager.InvalidateRequerySuggested()
     End Sub
 End Class

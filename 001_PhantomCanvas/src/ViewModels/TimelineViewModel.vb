@@ -189,7 +189,7 @@ Partial Public Class TimelineViewModel
             OnPropertyChanged(NameOf(SelectedTrack))
             ' A track's binding problem takes precedence over the usage hint.
             KeyEditStatus = If(value?.BindingProblem, "Select a diamond to edit a key. Values: number, X, Y, or #RRGGBBAA.")
-            CommandManager.InvalidateRequerySuggested()
+            RelayCommand.RequeryAll()
         End Set
     End Property
 
@@ -210,7 +210,7 @@ Partial Public Class TimelineViewModel
                 KeyValueText = ""
             End If
             OnPropertyChanged(NameOf(SelectedKey))
-            CommandManager.InvalidateRequerySuggested()
+            RelayCommand.RequeryAll()
         End Set
     End Property
 
@@ -474,14 +474,14 @@ Partial Public Class TimelineViewModel
         SelectedKey = If(primary IsNot Nothing AndAlso _selectedKeys.Contains(primary), primary, _selectedKeys.FirstOrDefault())
         OnPropertyChanged(NameOf(SelectedKeyCount))
         OnPropertyChanged(NameOf(HasSingleKey))
-        CommandManager.InvalidateRequerySuggested()
+        RelayCommand.RequeryAll()
     End Sub
     Private Sub CopyKeys()
         If Not CopyKeysCommand.CanExecute(Nothing) Then Return
         Try
             _keyClipboard = AnimationEditingService.CopyKeyframes(_document, _selectedTrack.CoreTrack, _selectedKeys.Select(Function(k) k.Key))
             KeyEditStatus = SelectedKeyCount.ToString() & " keys copied. Paste at the cursor into a matching channel; spacing and easing are preserved."
-            CommandManager.InvalidateRequerySuggested()
+            RelayCommand.RequeryAll()
         Catch ex As Exception
             KeyEditStatus = ex.Message
         End Try
@@ -567,7 +567,7 @@ Partial Public Class TimelineViewModel
             _channelCaptureResult = Nothing
             OnPropertyChanged(NameOf(SelectedChannel))
             OnPropertyChanged(NameOf(ChannelCaptureHint))
-            CommandManager.InvalidateRequerySuggested()
+            RelayCommand.RequeryAll()
         End Set
     End Property
 
@@ -636,7 +636,7 @@ Partial Public Class TimelineViewModel
     Public Sub ReportChannelCaptureStatus(message As String)
         _channelCaptureResult = message
         OnPropertyChanged(NameOf(ChannelCaptureHint))
-        CommandManager.InvalidateRequerySuggested()
+        RelayCommand.RequeryAll()
     End Sub
 
     Private Sub CaptureChannel()
