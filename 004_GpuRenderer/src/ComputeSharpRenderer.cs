@@ -518,7 +518,7 @@ public sealed class ComputeSharpRenderer : IDisposable
     /// <summary>The power-of-two factor a blur of the given sigma is downsampled by.</summary>
     public static int BlurDownsampleFactor(float sigmaPx, EffectQuality quality)
     {
-        float minSigma = quality == EffectQuality.Draft ? 8f : 2.5f;
+        float minSigma = quality == EffectQuality.Interactive ? 8f : 2.5f;
         int factor = 1;
         while (factor < MaxRippleCount && sigmaPx / (factor * 2) >= minSigma) factor *= 2;
         return factor;

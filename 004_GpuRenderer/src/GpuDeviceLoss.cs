@@ -15,6 +15,9 @@ internal static class GpuDeviceLoss
     /// <summary>Number of device recoveries since process start.</summary>
     public static int Recoveries { get; private set; }
 
+    /// <summary>Whether the device has been removed. The CPU stand-in device (stubs/ComputeSharp) cannot be.</summary>
+    public static bool IsLost(GraphicsDevice device) => false;
+
     public static void Track(ComputeSharpRenderer renderer)
     {
         lock (Gate)
