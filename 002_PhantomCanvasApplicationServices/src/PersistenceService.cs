@@ -233,6 +233,18 @@ public class PersistenceService : IPersistenceService
         // type. JTokenType.Null is a non-null C# object, so this is not `object`.
         [JsonProperty(Required = Required.Always)] public JToken Value { get; set; } = JValue.CreateNull();
 
+        public static KeyframeDto From<T>(Keyframe<T> k) => new()
+        {
+            Time = k.Time, Easing = (int)k.Easing,
+            Value = k.Value switch
+            {
+                float f => new JValue(f),
+                Vec2 v => JObject.FromObject(Vec2Dto.From(v)),
+                ColorRgba c => JObject.FromObject(ColorDto.From(c)),
+                _ => throw new InvalidDataException($"Keyframe value type '{typeof(T).Name}' is not supported.")
+            }
+        };
+
         public Keyframe<float> ToCoreFloat()
         {
             if (Value.Type is not (JTokenType.Float or JTokenType.Integer) || !float.IsFinite(Value.Value<float>()))
@@ -393,7 +405,7 @@ public class PersistenceService : IPersistenceService
                 nameof(ImageTextureEffect) => new ImageTextureEffect {
                     Opacity = Opacity ?? 1, Scale = Scale is float s ? (s > 0 && s < float.PositiveInfinity ? s : throw new InvalidDataException($"Texture scale {Scale} must be positive.")) : 1,
                     Offset = Offset?.ToCore() ?? new Vec2(0, 0),
-                    Fit = ParseName(Fit, TextureFit.Stretch, "Texture fit"), Blend = ParseName(Blend, TextureBlend.Color, "Texture blend"),
+                    Fit = ParseName(Fit, TextureFit.Stretch, "Texture fit"), Blend = ParseName(Blend, TextureBlend.Normal, "Texture blend"),
                     ImageName = ImageName ?? string.Empty, Image = Image?.ToCore() },
                 nameof(NoiseEffect) => new NoiseEffect { Amount = Amount ?? 0.15f, GrainSize = Size ?? 1, Seed = Seed ?? 1 },
                 _ => throw new InvalidDataException($"Effect type '{Type}' is not supported.")

@@ -69,7 +69,7 @@ public sealed class RecoveryService : IDisposable
     public Task SaveAsync(Document document)
     {
         ObjectDisposedException.ThrowIf(_disposed, this);
-        string content = PersistenceService.SerializeProject(document, pretty: true);
+        string content = PersistenceService.SerializeProject(document, validate: true);
         if (Encoding.UTF8.GetByteCount(content) > 64L * 1024 * 1024)
             throw new InvalidDataException("This recovery project exceeds the 64 MB project size limit.");
         return SaveContentAsync(content);

@@ -28,6 +28,15 @@ public static class AnimationProperties
 
     public static IEnumerable<AnimationProperty> ForNode(SdfNode node) => Properties.Where(p => p.Supports(node));
 
+    // Whether a value can be written to a channel: finite numbers and vectors, and any colour.
+    public static bool IsFiniteValue<T>(T value) => value switch
+    {
+        float f => float.IsFinite(f),
+        Vec2 v => float.IsFinite(v.X) && float.IsFinite(v.Y),
+        ColorRgba => true,
+        _ => false,
+    };
+
     // Width and Height are only captured by default on shapes whose size is a true width/height.
     public static bool CaptureByDefault(AnimationProperty property, SdfNode node) =>
         property.CaptureByDefault

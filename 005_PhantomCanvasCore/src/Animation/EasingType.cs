@@ -5,5 +5,6 @@ public enum EasingType
     Linear,
     EaseInQuad,
     EaseOutQuad,
-    EaseInOutQuad
+    EaseInOutQuad,
+    Hold
 }

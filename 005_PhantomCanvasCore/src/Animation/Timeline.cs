@@ -160,6 +160,7 @@ public partial class AnimationTrack<T> : AnimationTrack
             case EasingType.EaseInQuad: return t * t;
             case EasingType.EaseOutQuad: return t * (2 - t);
             case EasingType.EaseInOutQuad: return t < 0.5f ? 2 * t * t : -1 + (4 - 2 * t) * t;
+            case EasingType.Hold: return 0f;
             default: return t;
         }
     }

@@ -25,13 +25,6 @@ public enum GradientStyle
     Radial,
 }
 
-public enum StrokePosition
-{
-    Outside,
-    Center,
-    Inside,
-}
-
 public enum TextureBlend
 {
     Normal,

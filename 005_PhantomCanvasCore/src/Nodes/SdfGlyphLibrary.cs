@@ -521,7 +521,7 @@ public static class SdfGlyphLibrary
 
     private static float SdBox(Vec2 p, Vec2 b)
     {
-        Vec2 d = new(Math.Abs(p.X), Math.Abs(p.Y)) - b;
+        Vec2 d = new Vec2(Math.Abs(p.X), Math.Abs(p.Y)) - b;
         return new Vec2(Math.Max(d.X, 0f), Math.Max(d.Y, 0f)).Length + Math.Min(Math.Max(d.X, d.Y), 0f);
     }
 }
