@@ -296,7 +296,7 @@ internal sealed class GpuSceneCompiler
                 data[record + 6] = image.Serial;
                 if (!images.Contains(image))
                     images.Add(image);
-                if (texture.Fit == TextureFit.SymbolBounds)
+                if (texture.Fit == TextureFit.Stretch)
                 {
                     bounds ??= LayerWorldBounds(layer);
                     if (bounds is not { } box)

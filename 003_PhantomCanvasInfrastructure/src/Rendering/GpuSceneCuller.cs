@@ -1,5 +1,3 @@
-using PhantomCanvas.Application.Models;
-
 using GpuRenderer;
 
 namespace PhantomCanvas.Infrastructure.Rendering;

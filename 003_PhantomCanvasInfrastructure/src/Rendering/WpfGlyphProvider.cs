@@ -21,7 +21,7 @@ public class WpfGlyphProvider : SdfGlyphLibrary.IGlyphProvider
     private readonly ConcurrentDictionary<(string font, char c), (List<(Vec2 A, Vec2 B)> segments, float advance)> _cache = new();
 
     /// <inheritdoc />
-    public (List<(Vec2 A, Vec2 B)> segments, float advance) GetGlyph(string fontName, char c)
+    public (List<(Vec2 p1, Vec2 p2)> segments, float advanceWidth) GetGlyph(string fontName, char c)
     {
         return _cache.GetOrAdd((fontName, c), key => BuildGlyph(key.font, key.c));
     }

@@ -147,8 +147,8 @@ public class WpfGpuRenderer : IRenderer, IDisposable
             LastBins,
             destination,
             packed.LayerAuxStarts,
-            settings.Quality == RenderQuality.Full
-                ? EffectQuality.Full
+            settings.Quality == RenderQuality.Final
+                ? EffectQuality.Final
                 : EffectQuality.Interactive,
             packed.Textures);
     }

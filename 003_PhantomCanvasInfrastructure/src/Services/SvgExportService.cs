@@ -231,7 +231,7 @@ public sealed class SvgExportService
                         acc.Append(unionPart);
                         drawn.Add(node);
                         break;
-                    case BlendMode.Intersection:
+                    case BlendMode.Intersect:
                         if (natural && drawn.Any(d => !SameLook(d, node)))
                             Report("Intersect colors", Name(node), "the earlier shapes keep their colors; the canvas uses this shape's color near its edge", rasterizable: true);
                         Wrap(acc, Element(node, Paint.White, scale, 0f), keepInside: true);
@@ -239,7 +239,7 @@ public sealed class SvgExportService
                     case BlendMode.Subtract:
                         Wrap(acc, Element(node, Paint.Black, scale, 0f), keepInside: false);
                         break;
-                    case BlendMode.CarveLuma:
+                    case BlendMode.Carve:
                         float carveOffset = node.CarveOffset;
                         if (carveOffset < 0f)
                         {

@@ -619,11 +619,11 @@ public sealed class SvgImportService
             var group = new GroupNode { Name = name ?? "Path", StrokeEnabled = false };
             foreach (var i in Enumerable.Range(0, layers.Count).OrderBy(i => depth[i]).ThenBy(i => i))
             {
-                layers[i].Node.BlendMode = subtract[i] ? BlendMode.SmoothSubtract : BlendMode.Union;
+                layers[i].Node.BlendMode = subtract[i] ? BlendMode.Subtract : BlendMode.Union;
                 Center(layers[i].Node);
                 group.Children.Add(layers[i].Node);
             }
-            if (group.Children[0].BlendMode == BlendMode.SmoothSubtract)
+            if (group.Children[0].BlendMode == BlendMode.Subtract)
                 group.Children[0].BlendMode = BlendMode.Union;
             Center(group);
             return group;
