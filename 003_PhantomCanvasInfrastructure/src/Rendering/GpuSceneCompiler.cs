@@ -446,7 +446,7 @@ internal sealed class GpuSceneCompiler
         else if (node is EllipseNode ellipse)
             WriteShape(startIndex, node, (int)ShapeKind.Ellipse, ellipse.Radii.X, ellipse.Radii.Y);
         else if (node is CapsuleNode capsule)
-            WriteShape(startIndex, node, (int)ShapeKind.Capsule, capsule.Size.X, capsule.Size.Y);
+            WriteShape(startIndex, node, (int)ShapeKind.Capsule, capsule.Size.X - capsule.Size.Y, capsule.Size.Y);
         else if (node is AnnulusNode annulus)
             WriteShape(startIndex, node, (int)ShapeKind.Annulus, annulus.OuterRadius, annulus.InnerRadius);
         else if (node is RegularPolygonNode polygon)
