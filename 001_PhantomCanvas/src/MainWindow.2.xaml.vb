@@ -423,6 +423,11 @@ Partial Public Class MainWindow
         End If
     End Sub
 
+    Private Sub OnRenderTimerTick(sender As Object, e As EventArgs)
+        ' Draws a render that is still owed, for when no frame callback has drawn it.
+        If _renderPending Then RenderNow()
+    End Sub
+
     Private Sub EnsureFrameRendering()
         If Not _frameSubscribed Then
             ' Rendering fires once per composed frame. The flag prevents a second subscription.

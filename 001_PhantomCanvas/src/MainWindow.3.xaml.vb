@@ -126,7 +126,7 @@ Private Sub UpdateDocumentChrome()
     ZoomText.Text = $"{document.ViewportZoom:P0}"
     SelectionStatusText.Text = $"{_viewModel.SelectedRenderer} · {_viewModel.ActiveLayerName} · {_viewModel.SelectedNodes.Count} selected"
     ' The empty-state hint shows only while the document has no nodes at all.
-    EmptyState.Visibility = If(document.GetAllNodes().Any(), Visibility.Collapsed, Visibility.Visible)
+    EmptyState.Visibility = If(document.Layers.SelectMany(Function(l) l.AllNodesDeep()).Any(), Visibility.Collapsed, Visibility.Visible)
 End Sub
 
 Private Sub OnFitCamera(sender As Object, e As RoutedEventArgs)
@@ -247,6 +247,13 @@ Private Sub WireToolbar()
     If btnDup IsNot Nothing Then btnDup.Command = _viewModel.DuplicateCommand
     Dim btnDel = TryCast(FindName("BtnDelete"), Button)
     If btnDel IsNot Nothing Then btnDel.Command = _viewModel.DeleteCommand
+    ' The tool buttons set the view model's tool, as the V, B and E keys do.
+    BtnSelect.Command = _viewModel.UseSelectCommand
+    BtnBrush.Command = _viewModel.UseBrushCommand
+    BtnShapeBuilder.Command = _viewModel.UseShapeBuilderCommand
+    BtnAddPolyCurve.Command = _viewModel.AddPolyCurveCommand
+    BtnAddBezier.Command = _viewModel.AddBezierCommand
+    BtnAddText.Command = _viewModel.AddTextCommand
 End Sub
 
 Private Sub OnAddPolygonClicked(sender As Object, e As RoutedEventArgs)
@@ -324,49 +331,48 @@ Private Sub WireSnappingUi()
     Dim txtScalePct = TryCast(FindName("TxtSnapScalePct"), TextBox)
 
 
+    ' The snapping settings are the window's own fields, which the mouse gestures read.
     If chkMove IsNot Nothing Then
-        ' The Nothing checks ignore Checked and Unchecked events raised before the view model is
-        ' assigned.
-        AddHandler chkMove.Checked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapMove = True
-        AddHandler chkMove.Unchecked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapMove = False
+        AddHandler chkMove.Checked, Sub() _snapMoveEnabled = True
+        AddHandler chkMove.Unchecked, Sub() _snapMoveEnabled = False
     End If
     If chkRotate IsNot Nothing Then
-        AddHandler chkRotate.Checked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapRotate = True
-        AddHandler chkRotate.Unchecked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapRotate = False
+        AddHandler chkRotate.Checked, Sub() _snapRotateEnabled = True
+        AddHandler chkRotate.Unchecked, Sub() _snapRotateEnabled = False
     End If
     If chkScale IsNot Nothing Then
-        AddHandler chkScale.Checked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapScale = True
-        AddHandler chkScale.Unchecked, Sub() If _viewModel IsNot Nothing Then _viewModel.SnapScale = False
+        AddHandler chkScale.Checked, Sub() _snapScaleEnabled = True
+        AddHandler chkScale.Unchecked, Sub() _snapScaleEnabled = False
     End If
 
 
     If txtUnits IsNot Nothing Then
         ' Values are committed on LostFocus rather than per keystroke. Text that does not parse is
-        ' replaced with the current setting.
+        ' replaced with the current setting, which each box shows from the start.
+        txtUnits.Text = _snapUnits.ToString()
         AddHandler txtUnits.LostFocus, Sub(_s, _e)
-                                           If _viewModel Is Nothing Then Return
                                            Dim v As Double
-                                           If Double.TryParse(txtUnits.Text, v) Then _viewModel.SnapGridStep = CSng(v) Else txtUnits.Text = _viewModel.SnapGridStep.ToString()
+                                           If Double.TryParse(txtUnits.Text, v) Then _snapUnits = v Else txtUnits.Text = _snapUnits.ToString()
                                        End Sub
     End If
 
 
     If txtAngle IsNot Nothing Then
+        txtAngle.Text = _snapAngleDeg.ToString()
         AddHandler txtAngle.LostFocus, Sub(_s, _e)
-                                           If _viewModel Is Nothing Then Return
                                            Dim v As Double
-                                           If Double.TryParse(txtAngle.Text, v) Then _viewModel.SnapRotationStepDeg = v Else txtAngle.Text = _viewModel.SnapRotationStepDeg.ToString()
+                                           If Double.TryParse(txtAngle.Text, v) Then _snapAngleDeg = v Else txtAngle.Text = _snapAngleDeg.ToString()
                                        End Sub
     End If
 
 
     If txtScalePct IsNot Nothing Then
-        ' Entering 25 stores 0.25. The fallback text shows 0.25 back as 25.
+        ' The step is kept as a percentage; the scale gesture divides it by 100, so 25 snaps to
+        ' steps of 0.25.
+        txtScalePct.Text = _snapScaleStepPct.ToString()
         AddHandler txtScalePct.LostFocus, Sub(_s, _e)
-                                              If _viewModel Is Nothing Then Return
                                               Dim pct As Double
-                                              ' convert % to fraction
-                                              If Double.TryParse(txtScalePct.Text, pct) Then _viewModel.SnapScaleStep = CSng(pct / 100.0) Else txtScalePct.Text = (_viewModel.SnapScaleStep * 100.0).ToString()
+                                              If Double.TryParse(txtScalePct.Text, pct) Then _snapScaleStepPct = pct Else txtScalePct.Text = _snapScaleStepPct.ToString()
                                           End Sub
     End If
 End Sub

@@ -277,9 +277,9 @@ Partial Public Class MainWindow
         If controlHandle <> HandleType.None Then
             _pivotWorld = GetSelectionBoundsCenter()
 
-            ' Rotation begins when cursor is inside RotateCircle radius
+            ' Rotation begins when cursor is inside the Rotate handle's radius
             ' that the hit test already determined. So don't recheck.
-            If controlHandle = HandleType.RotateCircle Then
+            If controlHandle = HandleType.Rotate Then
 
                 ' ROTATION GESTURE 
                 _isRotating = True
@@ -296,7 +296,7 @@ Partial Public Class MainWindow
                 RenderTuning.FastMode = True
                 Return
 
-            ElseIf controlHandle = HandleType.NodeControlPoint Then
+            ElseIf controlHandle = HandleType.ControlPoint Then
                 ' Control point manipulation -with history support
                 _canvasEdit = _viewModel.BeginDocumentEdit("Move control point")
                 _isDraggingControlPoint = True
@@ -451,6 +451,7 @@ Partial Public Class MainWindow
             UpdateTreeView()
             DrawOverlay()
         End If
+        UpdateEffectSwatch(e.PropertyName)
         ' Any other property, listed above or not, requests a render.
         RequestRender()
     End Sub
@@ -616,7 +617,7 @@ Partial Public Class MainWindow
             stroke.Name = "PreviewStroke"
             stroke.Position = CoreTypes.CreateVec2(0, 0)
             stroke.Rotation = 0
-            stroke.BlendMode = BlendMode.Normal
+            stroke.BlendMode = BlendMode.Union
             Dim bc = _viewModel.BrushColor
             stroke.FillColor = New ColorRgba(bc.R, bc.G, bc.B, bc.A)
             stroke.StrokeEnabled = False

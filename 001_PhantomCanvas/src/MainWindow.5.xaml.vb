@@ -94,7 +94,7 @@ Partial Public Class MainWindow
                 stroke.Name = "Stroke"
                 stroke.Position = center
                 stroke.Rotation = 0F
-                stroke.BlendMode = BlendMode.Normal
+                stroke.BlendMode = BlendMode.Union
                 Dim bc = _viewModel.BrushColor
                 stroke.FillColor = New ColorRgba(bc.R, bc.G, bc.B, bc.A)
                 ' The brush colour goes into FillColor and the outline is turned off; the stroke's
@@ -196,8 +196,17 @@ Partial Public Class MainWindow
     '  TREEVIEW (layer + node structure)
     ' ═══════════════════════════════════════════════════════════════════════════
 
+    Private _treeSignature As String
+
     Private Sub UpdateTreeView()
-        ' No-op with the custom TimelineControl.
+        ' The tree lists the layers with their nodes, groups holding their children. It is filled
+        ' again only when a layer or node is added, removed, renamed or reordered, so a pick in the
+        ' tree keeps its item.
+        Dim signature = String.Join("|", _viewModel.CurrentDocument.Layers.Select(
+            Function(l) l.Id.ToString() & l.Name & String.Concat(l.AllNodesDeep().Select(Function(n) n.Id.ToString() & n.Name))))
+        If signature = _treeSignature Then Return
+        _treeSignature = signature
+        TreeLayers.ItemsSource = _viewModel.Layers
     End Sub
 
 
@@ -238,6 +247,101 @@ Partial Public Class MainWindow
     '  PROPERTIES PANEL
     ' ═══════════════════════════════════════════════════════════════════════════
     Private Sub WirePropertiesPanel()
+        ' The panel's fields are bound to the view model in the XAML. The camera box is checked
+        ' there before the view model exists, so the view model takes its state here.
+        _viewModel.AlignToCamera = AlignCameraCheck.IsChecked.GetValueOrDefault()
+    End Sub
+
+    Private Sub AlignCameraCheck_Checked(sender As Object, e As RoutedEventArgs)
+        If _viewModel Is Nothing Then Return
+        _viewModel.AlignToCamera = True
+    End Sub
+
+    Private Sub AlignCameraCheck_Unchecked(sender As Object, e As RoutedEventArgs)
+        If _viewModel Is Nothing Then Return
+        _viewModel.AlignToCamera = False
+    End Sub
+
+    ''' <summary>
+    ''' Runs a panel command when it can run, then redraws the selection and the canvas. When it
+    ''' cannot, the arrange and group hints say why.
+    ''' </summary>
+    Private Sub RunPanelCommand(command As ICommand)
+        If Not command.CanExecute(Nothing) Then Return
+        command.Execute(Nothing)
+        DrawOverlay()
+        RequestRender()
+    End Sub
+
+    Private Sub AlignLeftButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.AlignLeftCommand)
+    End Sub
+
+    Private Sub AlignCenterYButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.AlignCenterYCommand)
+    End Sub
+
+    Private Sub DistributeCentersXButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.DistributeCentersXCommand)
+    End Sub
+
+    Private Sub DistributeGapsXButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.DistributeGapsXCommand)
+    End Sub
+
+    Private Sub GroupButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.GroupCommand)
+    End Sub
+
+    Private Sub UngroupButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.UngroupCommand)
+    End Sub
+
+    Private Sub EnterGroupButton_Click(sender As Object, e As RoutedEventArgs)
+        RunPanelCommand(_viewModel.EnterGroupCommand)
+    End Sub
+
+    ''' <summary>
+    ''' The radio buttons show the first selected node's operation through one-way bindings. Only a
+    ''' pick that differs from it is written, so showing another selection never rewrites the
+    ''' nodes.
+    ''' </summary>
+    Private Sub BooleanOperation_Checked(sender As Object, e As RoutedEventArgs)
+        If _viewModel Is Nothing Then Return
+        If sender Is RbOpUnion AndAlso Not _viewModel.IsOpUnion Then
+            _viewModel.IsOpUnion = True
+        ElseIf sender Is RbOpIntersect AndAlso Not _viewModel.IsOpIntersect Then
+            _viewModel.IsOpIntersect = True
+        ElseIf sender Is RbOpSubtract AndAlso Not _viewModel.IsOpSubtract Then
+            _viewModel.IsOpSubtract = True
+        ElseIf sender Is RbOpCarve AndAlso Not _viewModel.IsOpCarve Then
+            _viewModel.IsOpCarve = True
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Gives every selected node the modifier values the panel shows, as one undo step: boolean
+    ''' operation, carve offset, smoothing and stroke on/off.
+    ''' </summary>
+    Private Sub BtnApplyProps_Click(sender As Object, e As RoutedEventArgs)
+        If _viewModel Is Nothing Then Return
+        ' A value still being typed is taken in first.
+        CompletePropertyEdit()
+        Dim op = If(RbOpIntersect.IsChecked.GetValueOrDefault(), BlendMode.Intersect,
+                 If(RbOpSubtract.IsChecked.GetValueOrDefault(), BlendMode.Subtract,
+                 If(RbOpCarve.IsChecked.GetValueOrDefault(), BlendMode.Carve, BlendMode.Union)))
+        _viewModel.UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, CInt(op),
+                                            CSng(SldCarveOffset.Value), CSng(SldSmooth.Value), ChkStroke.IsChecked.GetValueOrDefault())
+    End Sub
+
+    ''' <summary>
+    ''' Puts the same modifier values of every selected node back to those of a new node, as one
+    ''' undo step: union, no carve offset, no smoothing, stroke on.
+    ''' </summary>
+    Private Sub BtnResetProps_Click(sender As Object, e As RoutedEventArgs)
+        If _viewModel Is Nothing Then Return
+        CompletePropertyEdit()
+        _viewModel.UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, CInt(BlendMode.Union), 0.0F, 0.0F, True)
     End Sub
 
     ' ═══════════════════════════════════════════════════════════════════════════
@@ -262,8 +366,8 @@ Partial Public Class MainWindow
         Dim btnInnerShadow = TryCast(FindName("BtnPickInnerShadow"), Button)
         If swatchF IsNot Nothing Then
             Dim fc = _viewModel.GetSelectedFillColor()
-            ' Swatches show the values at wiring time. Afterwards only the matching picker buttons
-            ' repaint them.
+            ' Swatches show the values at wiring time. Afterwards the matching picker buttons
+            ' repaint them; the effect swatches also follow the active layer (UpdateEffectSwatch).
             swatchF.Fill = New SolidColorBrush(System.Windows.Media.Color.FromArgb(fc.A, fc.R, fc.G, fc.B))
         End If
         If swatchS IsNot Nothing Then
@@ -296,7 +400,7 @@ Partial Public Class MainWindow
                                        ' A Nothing result means the picker was cancelled, and
                                        ' nothing changes.
                                        If r Is Nothing Then Return
-                                       _viewModel.ApplySelectedFillColor(r.Value)
+                                       _viewModel.SetSelectedFillColor(r.Value)
                                        If swatchF IsNot Nothing Then swatchF.Fill = New SolidColorBrush(Color.FromArgb(r.Value.A, r.Value.R, r.Value.G, r.Value.B))
                                    End Sub
         End If
@@ -304,7 +408,7 @@ Partial Public Class MainWindow
             AddHandler btnS.Click, Sub()
                                        Dim r = ColorPickerWindow.GetColor(_viewModel.GetSelectedStrokeColor(), Me)
                                        If r Is Nothing Then Return
-                                       _viewModel.ApplySelectedStrokeColor(r.Value)
+                                       _viewModel.SetSelectedStrokeColor(r.Value)
                                        If swatchS IsNot Nothing Then swatchS.Fill = New SolidColorBrush(Color.FromArgb(r.Value.A, r.Value.R, r.Value.G, r.Value.B))
                                    End Sub
         End If
@@ -320,7 +424,7 @@ Partial Public Class MainWindow
             AddHandler btnShadow.Click, Sub()
                                             ' Seed color only on first-ever use (Alpha==0); otherwise pass live color so the
                                             ' picker shows any adjustments the user made during this drag session.
-                                            Dim seed = If(_viewModel.ShadowColor.A = 0, CType(PhantomCanvas.Core.Common.ColorRgba.FromArgb(180, 0, 0, 0), PhantomCanvas.Core.Common.ColorRgba?), Nothing)
+                                            Dim seed = If(_viewModel.ShadowColor.A = 0, CType(New PhantomCanvas.Core.Common.ColorRgba(0, 0, 0, 180), PhantomCanvas.Core.Common.ColorRgba?), Nothing)
                                             Dim r = ColorPickerWindow.GetColor(_viewModel.ShadowColor, Me, seed)
                                             If r Is Nothing Then Return
                                             _viewModel.ShadowColor = r.Value
@@ -378,7 +482,7 @@ Partial Public Class MainWindow
 
         Dim btnLoadTex = TryCast(FindName("BtnLoadTexture"), Button)
         If btnLoadTex IsNot Nothing Then
-            AddHandler btnLoadTex.Click, Sub() BrowseTextureImage()
+            AddHandler btnLoadTex.Click, Sub() LoadTextureImage()
         End If
     End Sub
 
@@ -452,9 +556,9 @@ Partial Public Class MainWindow
         Dim doc = _viewModel.CurrentDocument
 
         If _isPanning Then
-            ' If panning is flagged but neither button is held, the event falls through to the
-            ' other modes.
-            If e.LeftButton = MouseButtonState.Pressed OrElse e.MiddleButton = MouseButtonState.Pressed Then
+            ' If panning is flagged but the right button, which started it, is not held, the event
+            ' falls through to the other modes.
+            If e.RightButton = MouseButtonState.Pressed Then
                 Dim pos = e.GetPosition(ViewportImage)
                 Dim dx As Double = pos.X - _panStart.X
                 Dim dy As Double = pos.Y - _panStart.Y
@@ -624,7 +728,7 @@ Partial Public Class MainWindow
                 ' Tool letters work only with no modifier held.
                 If Keyboard.Modifiers = ModifierKeys.None Then
                     If e.Key = Key.V OrElse e.Key = Key.B OrElse e.Key = Key.E Then
-                        _viewModel.ActiveTool = If(e.Key = Key.V, ToolKind.Move, If(e.Key = Key.B, ToolKind.Paint, ToolKind.Shape))
+                        _viewModel.ActiveTool = If(e.Key = Key.V, ToolKind.SelectTool, If(e.Key = Key.B, ToolKind.Brush, ToolKind.ShapeBuilder))
                         e.Handled = True
                         Return
                     End If

@@ -8,7 +8,7 @@ Imports PhantomCanvas.Infrastructure
 Imports PhantomCanvas.Core.Inputs
 Imports PhantomCanvas.Core.Model.Primitives
 Imports PhantomCanvas.Infrastructure.Serialization
-Imports PixLic = Prilerio.Licensing
+Imports PixLic = Pixonix.Licensing
 
 Partial Public Class MainWindow
     Inherits Window

@@ -62,7 +62,7 @@ Partial Public Class MainWindow
                 Dim fileName = IO.Path.GetFileName(dlg.FileName)
                 ' The split relies on this exact Feature text. Issues with any other wording are
                 ' counted as differences instead.
-                Dim rasterized = result.Issues.Count(Function(i) i.Feature = "Layer embedded as image")
+                Dim rasterized = result.Issues.Where(Function(i) i.Feature = "Layer embedded as image").Count()
                 Dim differences = result.Issues.Where(Function(i) i.Feature <> "Layer embedded as image").ToList()
                 StatusText.Text = $"Exported SVG: {fileName}" &
                     If(rasterized > 0, $" · {rasterized} layer(s) as images", "") &

@@ -60,8 +60,8 @@ Partial Public Class MainWindow
     Private _selectionAdorner As SelectionAdorner
 
     Private _isPainting As Boolean
-    Private _strokePoints As List(Of Vec2)
-    Private _strokeSegments As List(Of CapsuleNode)
+    Private _strokePoints As New List(Of Vec2)
+    Private _strokeSegments As New List(Of CapsuleNode)
     Private _segmentStart As Vec2
     Private _lastPoint As Vec2
     Private _lastDir As Vector
@@ -74,25 +74,25 @@ Partial Public Class MainWindow
     Private _minSegmentLenWorld As Double
 
     Private _isShapeBuilding As Boolean
-    Private _shapePoints As List(Of Vec2)
+    Private _shapePoints As New List(Of Vec2)
     ''' <summary>
     ''' ReadOnly means this Random can only be assigned in its declaration or a constructor. Every
     ''' use shares that one instance.
     ''' </summary>
-    Private ReadOnly _rand As Random
+    Private ReadOnly _rand As New Random()
 
     ''' <summary>
     ''' Angle step in degrees, not radians. A 15-degree step is about 0.2618 radians.
     ''' </summary>
-    Private _snapAngleDeg As Double
-    Private _snapUnits As Double
+    Private _snapAngleDeg As Double = 15.0
+    Private _snapUnits As Double = 10.0
     Private _snapMoveEnabled As Boolean
     Private _snapRotateEnabled As Boolean
     Private _snapScaleEnabled As Boolean
     ''' <summary>
     ''' A percentage step. 10 would mean steps of 10 % of the original size, a factor of 0.1.
     ''' </summary>
-    Private _snapScaleStepPct As Double
+    Private _snapScaleStepPct As Double = 25.0
 
     Private _activeHandle As HandleType
     Private _isDraggingControlPoint As Boolean
@@ -112,7 +112,7 @@ Partial Public Class MainWindow
     ''' Clear rather than assigning a new list, which the compiler would reject outside a
     ''' constructor.
     ''' </summary>
-    Private ReadOnly _dirtyWorld As List(Of Aabb)
+    Private ReadOnly _dirtyWorld As New List(Of Aabb)
     Private _currentStrokeGroupId As Guid
 
     ''' <summary>

@@ -7,7 +7,7 @@ Imports System.Windows.Threading
 Imports Microsoft.Win32
 Imports Phantom_Canvas.Controls
 Imports Phantom_Canvas.Views.Dialogs
-Imports Prilerio.Licensing
+Imports Pixonix.Licensing
 Imports PhantomCanvas.Application.Services
 Imports PhantomCanvas.Application.Session
 Imports PhantomCanvas.Core.Commands
