@@ -37,12 +37,17 @@ Partial Public Class MainWindow
 
 #End Region
 
+End Class
+
+''' <summary>Stroke geometry helpers of the brush tool; they touch no WPF type.</summary>
+Friend Module StrokeGeometry
+
         ''' <summary>
         ''' Recursive path simplification. The first and last points are always kept, and a middle
         ''' point survives only if it lies farther than epsilon from the chord of the span it falls
         ''' in.
         ''' </summary>
-        Private Function Rdp(ByVal points As List(Of Vec2), ByVal epsilon As Single) As List(Of Vec2)
+        Friend Function Rdp(ByVal points As List(Of Vec2), ByVal epsilon As Single) As List(Of Vec2)
             ' With zero, one or two points there is nothing to drop. A new list is returned so
             ' callers never share the input list.
             If points.Count < 3 Then Return New List(Of Vec2)(points)
@@ -99,7 +104,7 @@ Partial Public Class MainWindow
             Return CType(Math.Abs(cross) / mag, Single)
         End Function
 
-        Private Function BuildMergedCapsules(ByVal points As List(Of Vec2), ByVal threshold As Single) As List(Of Tuple(Of Vec2, Vec2))
+        Friend Function BuildMergedCapsules(ByVal points As List(Of Vec2), ByVal threshold As Single) As List(Of Tuple(Of Vec2, Vec2))
             Dim result As New List(Of Tuple(Of Vec2, Vec2))()
             ' A single point or an empty path yields no segments.
             If points.Count < 2 Then Return result
@@ -111,4 +116,4 @@ Partial Public Class MainWindow
             Return result
         End Function
 
-End Class
+End Module

@@ -681,14 +681,20 @@ Partial Public Class TimelineViewModel
         ' Modifiers are read when the command runs: Ctrl extends or toggles the selection, and
         ' Shift selects a range.
         SelectKeyframeCommand = New KeySelectionCommand(Sub(key)
-                                                            SelectKeyframe(key,
-                                                                           (Keyboard.Modifiers And ModifierKeys.Control) <> 0,
-                                                                           (Keyboard.Modifiers And ModifierKeys.Shift) <> 0)
+                                                            If RelayCommand.WpfLoaded() Then SelectKeyframeWithModifiers(key) Else SelectKeyframe(key)
                                                         End Sub)
         ApplyKeyframeCommand = New RelayCommand(AddressOf ApplyKeyframe, Function() CanEditKeys AndAlso SelectedKeyCount = 1 AndAlso _selectedTrack.BindingProblem Is Nothing)
         DeleteKeyframeCommand = New RelayCommand(AddressOf DeleteKeyframe, Function() CanEditKeys AndAlso SelectedKeyCount > 0)
         DeleteTrackCommand = New RelayCommand(AddressOf DeleteTrack, Function() CanEditKeys AndAlso _selectedTrack IsNot Nothing)
         InitializeBatchKeyCommands()
+    End Sub
+
+    ' Kept apart so that a host without WPF (the tests) never compiles the keyboard read.
+    <MethodImpl(MethodImplOptions.NoInlining)>
+    Private Sub SelectKeyframeWithModifiers(key As KeyframeViewModel)
+        SelectKeyframe(key,
+                       (Keyboard.Modifiers And ModifierKeys.Control) <> 0,
+                       (Keyboard.Modifiers And ModifierKeys.Shift) <> 0)
     End Sub
 End Class
 End Namespace

@@ -241,6 +241,6 @@ public class WpfCpuRenderer : IRenderer
             }
         }
 
-        return new HitTestResult(closestNode, closestDistance, null);
+        return new HitTestResult(closestDistance <= 0 ? closestNode : null, closestDistance, null);
     }
 }
