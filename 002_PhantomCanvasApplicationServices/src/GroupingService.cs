@@ -103,7 +103,7 @@ public static class GroupingService
             var sdf = child.EvaluateSdf(local);
             if (sdf < bestSdf) { bestSdf = sdf; best = child; }
         }
-        return best;
+        return bestSdf <= 0 ? best : null;
     }
 
     /// <summary>Returns the top-level node that is or contains <paramref name="nodeId"/>.</summary>

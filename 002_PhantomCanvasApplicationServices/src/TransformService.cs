@@ -50,6 +50,7 @@ public sealed class TransformService : ITransformService
                 BezierPoints = node is BezierNode bz ? new List<Vec2>(bz.Points) : null,
                 BezierThickness = node is BezierNode bzt ? bzt.Thickness : null,
                 PolyVertices = node is PolyNode py ? new List<Vec2>(py.Vertices) : null,
+                CurvePoints = node is PolyCurveNode pc ? new List<Vec2>(pc.Points) : null,
                 TextFontSize = node is SdfTextNode tn ? tn.FontSize : null,
                 TextLetterSpacing = node is SdfTextNode tn2 ? tn2.LetterSpacing : null,
             });
@@ -162,6 +163,11 @@ public sealed class TransformService : ITransformService
                             py.Vertices[i] = new Vec2(pv.X * sx, pv.Y * sy);
                         }
                     break;
+                case PolyCurveNode pc:
+                    if (snap.CurvePoints is not null)
+                        for (int i = 0; i < pc.Points.Count; i++)
+                            pc.Points[i] = new Vec2(snap.CurvePoints[i].X * sx, snap.CurvePoints[i].Y * sy);
+                    break;
                 case SdfTextNode tn:
                     tn.FontSize = MathF.Max(1f, (snap.TextFontSize ?? tn.FontSize) * su);
                     tn.LetterSpacing = (snap.TextLetterSpacing ?? tn.LetterSpacing) * su;
@@ -265,6 +271,9 @@ public sealed class TransformService : ITransformService
                 case PolyNode py:
                     if (snap.PolyVertices is not null) { py.Vertices.Clear(); py.Vertices.AddRange(snap.PolyVertices); }
                     break;
+                case PolyCurveNode pc:
+                    if (snap.CurvePoints is not null) { pc.Points.Clear(); pc.Points.AddRange(snap.CurvePoints); }
+                    break;
                 case SdfTextNode tn:
                     if (snap.TextFontSize.HasValue) tn.FontSize = snap.TextFontSize.Value;
                     if (snap.TextLetterSpacing.HasValue) tn.LetterSpacing = snap.TextLetterSpacing.Value;
@@ -346,6 +355,7 @@ public sealed class TransformService : ITransformService
         public List<Vec2>? BezierPoints { get; init; }
         public float? BezierThickness { get; init; }
         public List<Vec2>? PolyVertices { get; init; }
+        public List<Vec2>? CurvePoints { get; init; }
         public float? TextFontSize { get; init; }
         public float? TextLetterSpacing { get; init; }
     }

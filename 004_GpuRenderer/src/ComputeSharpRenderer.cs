@@ -328,7 +328,7 @@ public sealed class ComputeSharpRenderer : IDisposable
                         {
                             uint colI = PackRgb(effects[o + 3], effects[o + 4], effects[o + 5]);
                             ctx.For(width, height, new CompositeInnerGlowKernel(r.Output, r.Distance, width, height,
-                                effects[o + 1], effects[o + 2], zoom, colI));
+                                effects[o + 1] * zoom, effects[o + 2], zoom, colI));
                             Sync(in ctx, r);
                         }
                         else if (type >= 3.5f && type < 4.5f)

@@ -214,6 +214,25 @@ Public Class ViewModelTests
         Assert.Empty(vm.CurrentDocument.Layers(0).Nodes)
         Assert.Equal(circle.Id, Assert.Single(vm.CurrentDocument.Layers(1).Nodes).Id)
         Assert.Equal(1, vm.SelectedLayerIndex)
+        ' The shape builder's next polygon lands on the target layer, now the active one.
+        vm.AddPolyNode(New List(Of Vec2) From {New Vec2(0, 0), New Vec2(30, 0), New Vec2(0, 30)})
+        Assert.Equal(2, vm.CurrentDocument.Layers(1).Nodes.Count)
+    End Sub
+
+    <Fact>
+    Public Sub MoveNodeUpAndDown_ShiftTheSelectionInItsLayer_OneUndoStepEach()
+        Dim vm = NewViewModel()
+        Dim a = AddAt(vm, vm.AddCircleCommand, 0, 0).Id
+        Dim b = AddAt(vm, vm.AddRectCommand, 0, 0).Id
+        Dim c = AddAt(vm, vm.AddEllipseCommand, 0, 0).Id
+        vm.SelectNode(c)
+
+        vm.MoveNodeUpCommand.Execute(Nothing)
+        Assert.Equal({a, c, b}, vm.ActiveLayer.Nodes.Select(Function(n) n.Id))
+        vm.MoveNodeDownCommand.Execute(Nothing)
+        Assert.Equal({a, b, c}, vm.ActiveLayer.Nodes.Select(Function(n) n.Id))
+        vm.UndoCommand.Execute(Nothing)
+        Assert.Equal({a, c, b}, vm.ActiveLayer.Nodes.Select(Function(n) n.Id))
     End Sub
 
     <Fact>
@@ -309,6 +328,7 @@ Public Class ViewModelTests
         File.WriteAllText(path, "<svg xmlns='http://www.w3.org/2000/svg' width='100' height='100'>" &
                                 "<rect x='10' y='10' width='30' height='20' fill='#ff0000'/>" &
                                 "<circle cx='70' cy='60' r='15' fill='#0000ff'/></svg>")
+        vm.ShadowEnabled = True
         Try
             Dim result = vm.ImportSvg(path)
 
@@ -316,6 +336,9 @@ Public Class ViewModelTests
             Dim layer = vm.CurrentDocument.Layers(1)
             Assert.Same(layer, Assert.Single(result.Layers))
             Assert.Same(layer, vm.ActiveLayer)
+            Assert.Equal(layer.Id, vm.CurrentDocument.ActiveLayerId)
+            ' The effect panel now shows the imported layer, which has no drop shadow.
+            Assert.False(vm.ShadowEnabled)
             Dim shapes = layer.AllNodesDeep().Where(Function(n) Not TypeOf n Is GroupNode).ToList()
             Assert.Equal(2, shapes.Count)
             Assert.Equal(2, shapes.Select(Function(n) n.Id).Distinct().Count())

@@ -83,6 +83,22 @@ public class RenderingTests
     }
 
     [Fact]
+    public void GpuRenderer_KeepsAnEffectsWorldSizeAtAnyZoom()
+    {
+        // An inner glow 6 units wide; world (12, 0) lies 3 units inside the rect's right edge.
+        var document = new Document { BackgroundColor = Background };
+        document.Layers[0].AddNode(new RectNode { Position = new Vec2(0, 0), Size = new Vec2(30, 20), FillColor = Red, StrokeEnabled = false });
+        document.Layers[0].AddEffect(new InnerGlowEffect { Width = 6, Intensity = 1, Color = ColorRgba.White });
+        using var renderer = new WpfGpuRenderer();
+
+        var atOne = renderer.Render(document, View, new RenderSettings());
+        var atTwo = renderer.Render(document, new Viewport { Width = 96, Height = 64, Offset = new Vec2(0, 0), Zoom = 2f }, new RenderSettings());
+
+        Assert.NotEqual(Red.ToUInt32(), At(atOne, 36, 16));
+        Assert.Equal(At(atOne, 36, 16), atTwo[32 * 96 + 72]);
+    }
+
+    [Fact]
     public void GpuRenderer_ReusesCachedLayersForAnUnchangedDocument()
     {
         var document = Scene();

@@ -90,8 +90,9 @@ public class HitTestTests
         Assert.Same(far, GroupingService.HitTestInGroup(doc, group.Id, new Vec2(100, 50)));
         Assert.Same(near, GroupingService.HitTestInGroup(doc, group.Id, new Vec2(100, 10)));
 
+        // A point over no child hits nothing, however near a child is.
         far.Locked = true;
-        Assert.Same(near, GroupingService.HitTestInGroup(doc, group.Id, new Vec2(100, 50)));
+        Assert.Null(GroupingService.HitTestInGroup(doc, group.Id, new Vec2(100, 50)));
 
         layer.Visible = false;
         Assert.Null(GroupingService.HitTestInGroup(doc, group.Id, new Vec2(100, 10)));

@@ -69,17 +69,22 @@ public class TransformServiceTests
         var doc = new Document();
         var rect = new RectNode { Position = new Vec2(10, 10), Size = new Vec2(10, 10) };
         var circle = new CircleNode { Radius = 4 };
+        var path = new PolyCurveNode();
+        path.Points.AddRange([new(1, 1), new(2, 0), new(0, 2)]);
         doc.Layers[0].AddNode(rect);
         doc.Layers[0].AddNode(circle);
+        doc.Layers[0].AddNode(path);
         var (selection, transform) = Services();
         selection.SelectNode(doc, rect.Id);
         selection.SelectNode(doc, circle.Id, addToSelection: true);
+        selection.SelectNode(doc, path.Id, addToSelection: true);
 
         transform.Scale(doc, 2, 3, new Vec2(0, 0));
 
         Assert.Equal(new Vec2(20, 30), rect.Position);
         Assert.Equal(new Vec2(20, 30), rect.Size);
         Assert.Equal(10f, circle.Radius);
+        Assert.Equal([new(2, 3), new(4, 0), new(0, 6)], path.Points);
     }
 
     [Fact]
@@ -90,11 +95,13 @@ public class TransformServiceTests
         stroke.Segments.Add(new StrokeNode.Segment(new(0, 0), new(10, 5)));
         var group = new GroupNode();
         group.Children.Add(new CircleNode());
+        var path = new PolyCurveNode();
+        path.Points.AddRange([new(0, 0), new(10, 0), new(0, 10)]);
         SdfNode[] nodes =
         [
             new CircleNode(), new RectNode(), new EllipseNode(), new CapsuleNode(), new AnnulusNode(),
             new RegularPolygonNode(), new BezierNode(), stroke, new SdfTextNode(),
-            new PolyNode { Vertices = [new(0, 0), new(10, 0), new(0, 10)] }, group,
+            new PolyNode { Vertices = [new(0, 0), new(10, 0), new(0, 10)] }, group, path,
         ];
         foreach (var node in nodes) doc.Layers[0].AddNode(node);
         var (selection, transform) = Services();

@@ -234,6 +234,7 @@ Namespace ViewModels
                                                  OnPropertyChanged("LayerDisplayNames")
                                                  OnPropertyChanged("SelectedLayerIndex")
                                                  OnPropertyChanged("ActiveLayerName")
+                                                 OnPropertyChanged("ActiveLayerBlendMode")
                                                  ' Effect values are reloaded because the active
                                                  ' layer changed.
                                                  RefreshEffectProperties()
@@ -269,6 +270,7 @@ Namespace ViewModels
                                                     OnPropertyChanged("LayerDisplayNames")
                                                     OnPropertyChanged("SelectedLayerIndex")
                                                     OnPropertyChanged("ActiveLayerName")
+                                                    OnPropertyChanged("ActiveLayerBlendMode")
                                                     RefreshEffectProperties()
                                                     RefreshSelection()
                                                     RaiseSelectedPropertiesChanged()
@@ -336,7 +338,7 @@ Namespace ViewModels
 
         Private Sub MoveSelectedNodesZ(direction As Integer)
             ' The direction value is passed unchanged to MoveNodeZ inside one document edit.
-            ExecuteDocumentEdit("Moveselection nodes z", Sub() MoveNodeZ(direction))
+            ExecuteDocumentEdit("Move selection nodes z", Sub() MoveNodeZ(direction))
         End Sub
 
         ''' <summary>

@@ -152,12 +152,15 @@ Namespace ViewModels
                     ' directly, so the change notifications below are raised by hand.
                     _activeLayer = result.Layers(0)
                     _selectedLayerIndex = _currentDocument.Layers.IndexOf(_activeLayer)
+                    _currentDocument.ActiveLayerId = _activeLayer.Id
                     _currentDocument.IsDirty = True
                     _currentDocument.TouchGeometry()
                     OnPropertyChanged("Layers")
                     OnPropertyChanged("LayerDisplayNames")
                     OnPropertyChanged("SelectedLayerIndex")
                     OnPropertyChanged("ActiveLayerName")
+                    OnPropertyChanged("ActiveLayerBlendMode")
+                    RefreshEffectProperties()
                     RequeryCommands()
                 End Sub)
             Return result
@@ -651,7 +654,7 @@ Namespace ViewModels
         ''' or a text's font size; the stroke width is a Bezier's or brush stroke's thickness.
         ''' </summary>
         Public Sub UpdateSelectedProperties(name As String, pos As [Vec2]?, width As Single?, height As Single?, radius As Single?, blendOp As Integer?, carveOffset As Single?, smoothing As Single?, strokeEnabled As Boolean?, Optional text As String = Nothing, Optional letterSpacing As Single? = Nothing, Optional fontName As String = Nothing, Optional fillEnabled As Boolean? = Nothing, Optional rotation As Single? = Nothing, Optional strokeWidth As Single? = Nothing)
-            ExecuteDocumentEdit("Updateselection properties",
+            ExecuteDocumentEdit("Update selection properties",
                 Sub()
                     Dim doc = _currentDocument
                     For Each node In _selectionService.GetSelected(doc).ToList()
@@ -707,6 +710,7 @@ Namespace ViewModels
 
                     _activeLayer = targetLayer
                     _selectedLayerIndex = targetIdx
+                    _currentDocument.ActiveLayerId = targetLayer.Id
                     _currentDocument.IsDirty = True
                     _currentDocument.TouchGeometry()
 
@@ -714,6 +718,7 @@ Namespace ViewModels
                     OnPropertyChanged(NameOf(LayerDisplayNames))
                     OnPropertyChanged(NameOf(SelectedLayerIndex))
                     OnPropertyChanged(NameOf(ActiveLayerName))
+                    OnPropertyChanged(NameOf(ActiveLayerBlendMode))
                     OnPropertyChanged(NameOf(SelectedNodes))
                     ' The active layer has changed, so the effect panel is reloaded from the
                     ' target layer.

@@ -81,7 +81,7 @@ Partial Public Class ModularMainViewModel
     End Sub
 
     Public Sub SetSelectedFillColor(color As ColorRgba)
-        ExecuteDocumentEdit("Setselection fill color", Sub()
+        ExecuteDocumentEdit("Set selection fill color", Sub()
                                                            ' Only the first selected node is recoloured, even
                                                            ' when several are selected. Notifications are
                                                            ' raised even with nothing selected.
@@ -97,7 +97,7 @@ Partial Public Class ModularMainViewModel
     End Sub
 
     Public Sub SetSelectedStrokeColor(color As ColorRgba)
-        ExecuteDocumentEdit("Setselection stroke color", Sub()
+        ExecuteDocumentEdit("Set selection stroke color", Sub()
                                                              Dim node = GetFirstSelectedNode()
                                                              If node IsNot Nothing Then
                                                                  node.StrokeColor = color
@@ -214,7 +214,7 @@ Partial Public Class ModularMainViewModel
     End Sub
 
     Public Sub AddControlPointToSelected()
-        ExecuteDocumentEdit("Add control point toselection",
+        ExecuteDocumentEdit("Add control point to selection",
             Sub()
                 Dim node = _selectionService.GetSelected(_currentDocument).FirstOrDefault()
                 If node Is Nothing OrElse Not TypeOf node Is BezierNode Then Return
@@ -245,7 +245,7 @@ Partial Public Class ModularMainViewModel
     End Sub
 
     Public Sub RemoveControlPointFromSelected()
-        ExecuteDocumentEdit("Remove control point fromselection",
+        ExecuteDocumentEdit("Remove control point from selection",
             Sub()
                 Dim node = _selectionService.GetSelected(_currentDocument).FirstOrDefault()
                 If node Is Nothing OrElse Not TypeOf node Is BezierNode Then Return

@@ -202,6 +202,8 @@ Namespace ViewModels
                               _currentDocument.IsDirty = True
                               OnPropertyChanged(NameOf(ActiveLayerName))
                               OnPropertyChanged(NameOf(Layers))
+                              OnPropertyChanged(NameOf(LayerDisplayNames))
+                              OnPropertyChanged(NameOf(SelectedLayerIndex))
                               _currentDocument.TouchGeometry()
                           End Sub)
         End Sub
