@@ -111,9 +111,10 @@ Public Class ViewModelRuleTests
         Assert.IsType(Of EllipseNode)(group.Children.Last())
         Assert.Equal(2, vm.ActiveLayer.Nodes.Count)
 
-        ' The view is centred on (0, 0) at zoom 1, so the rectangle at (0, 200) is under pixel (32, 224).
-        Assert.NotEqual(outside.Id, vm.HitTest(32, 224).Node.Id)
-        Assert.Contains(vm.HitTest(32, 224).Node, group.Children)
+        ' The view is centred on (0, 0) at zoom 1, so the rectangle at (0, 200) is under pixel (32, 224)
+        ' and the new ellipse at (0, 0) under pixel (32, 24).
+        Assert.Null(vm.HitTest(32, 224).Node)
+        Assert.Same(group.Children.Last(), vm.HitTest(32, 24).Node)
 
         vm.SelectFromStructure(outside.Id, True)
         Assert.False(vm.IsIsolatingGroup)
