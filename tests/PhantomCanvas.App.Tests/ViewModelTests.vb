@@ -45,18 +45,19 @@ Public Class ViewModelTests
     <Fact>
     Public Sub AddCommands_PutEachKindOfShapeInTheActiveLayer_OneUndoStepEach()
         Dim vm = NewViewModel()
+        ' The text command asks for its text in a dialog, which cannot open here.
         For Each cmd In {vm.AddCircleCommand, vm.AddEllipseCommand, vm.AddCapsuleCommand, vm.AddAnnulusCommand,
-                             vm.AddRectCommand, vm.AddPolyCurveCommand, vm.AddBezierCommand, vm.AddTextCommand}
+                             vm.AddRectCommand, vm.AddPolyCurveCommand, vm.AddBezierCommand}
             cmd.Execute(Nothing)
         Next
         vm.AddRegularPolygon(6, 40.0F)
         vm.AddPolyNode(New List(Of Vec2) From {New Vec2(0, 0), New Vec2(30, 0), New Vec2(0, 30)})
 
         Assert.Equal({GetType(CircleNode), GetType(EllipseNode), GetType(CapsuleNode), GetType(AnnulusNode), GetType(RectNode),
-                      GetType(PolyCurveNode), GetType(BezierNode), GetType(SdfTextNode), GetType(RegularPolygonNode), GetType(PolyCurveNode)},
+                      GetType(PolyCurveNode), GetType(BezierNode), GetType(RegularPolygonNode), GetType(PolyCurveNode)},
                      vm.ActiveLayer.Nodes.Select(Function(n) n.GetType()))
-        Assert.Equal(6, CType(vm.ActiveLayer.Nodes(8), RegularPolygonNode).Sides)
-        Assert.Equal(11, vm.HistoryEntries.Count)
+        Assert.Equal(6, CType(vm.ActiveLayer.Nodes(7), RegularPolygonNode).Sides)
+        Assert.Equal(10, vm.HistoryEntries.Count)
         Assert.Equal("Undo Add poly node", vm.UndoLabel)
     End Sub
 

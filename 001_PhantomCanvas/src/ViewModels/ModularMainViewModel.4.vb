@@ -136,11 +136,11 @@ Namespace ViewModels
         Public Property OpenProjectCommand As ICommand
 
         Private Sub ExecuteAddCircle()
-            ExecuteDocumentEdit("Add circle", Sub() AddCircle())
+            ExecuteDocumentEdit("Add circle", Sub() OnAddCircle())
         End Sub
 
         Private Sub ExecuteAddEllipse()
-            ExecuteDocumentEdit("Add ellipse", Sub() AddEllipse())
+            ExecuteDocumentEdit("Add ellipse", Sub() OnAddEllipse())
         End Sub
 
         Private Sub ExecuteAddCapsule()
@@ -152,7 +152,7 @@ Namespace ViewModels
         End Sub
 
         Private Sub ExecuteAddRect()
-            ExecuteDocumentEdit("Add rect", Sub() AddRect())
+            ExecuteDocumentEdit("Add rect", Sub() OnAddRect())
         End Sub
 
         Private Sub ExecuteAddPolygon()
@@ -187,7 +187,7 @@ Namespace ViewModels
         End Sub
 
         Private Sub ExecuteAddPolyCurve()
-            ExecuteDocumentEdit("Add poly curve", Sub() AddPolyCurve())
+            ExecuteDocumentEdit("Add poly curve", Sub() OnAddRect12())
         End Sub
 
         Private Sub ExecuteAddBezier()
@@ -195,7 +195,7 @@ Namespace ViewModels
         End Sub
 
         Private Sub ExecuteAddText()
-            ExecuteDocumentEdit("Add text", Sub() AddText())
+            ExecuteDocumentEdit("Add text", Sub() OnAddText())
         End Sub
 
         Private Sub ExecuteDelete()

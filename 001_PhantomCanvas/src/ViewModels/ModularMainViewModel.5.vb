@@ -684,7 +684,6 @@ Namespace ViewModels
                         update("FontName", fontName)
                         update("FillEnabled", fillEnabled)
                         update("Thickness", strokeWidth)
-                        doc.FindLayer(node.LayerId)?.Touch()
                     Next
                     doc.TouchGeometry()
                     OnPropertyChanged(NameOf(SelectedNodes))

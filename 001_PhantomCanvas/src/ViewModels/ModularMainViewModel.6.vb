@@ -445,7 +445,7 @@ Partial Public Class ModularMainViewModel
 
     Private Sub OnAddTriangle()
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        ' A triangle is the regular polygon with three sides, 100 across, at the viewport offset.
+        ' A triangle is the regular polygon with three sides and radius 50, at the viewport offset.
         CreatePolygon(3, 50)
     End Sub
 

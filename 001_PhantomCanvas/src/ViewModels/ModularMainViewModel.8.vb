@@ -612,8 +612,8 @@ Namespace ViewModels
 
 #Region "Page Shapes"
         ''' <summary>
-        ''' The add commands put each new shape at the viewport offset, in the active layer or the
-        ''' isolated group, with the sizes of the point-based adds below.
+        ''' Puts the shape that add creates at the viewport offset, in the active layer or the
+        ''' isolated group, as OnAddCircle and the other viewport adds do.
         ''' </summary>
         Private Sub AddShapeAtViewport(add As Action(Of Vec2))
             Dim position = _currentDocument.ViewportOffset
@@ -624,37 +624,16 @@ Namespace ViewModels
             RaiseSelectedPropertiesChanged()
         End Sub
 
-        Private Sub AddCircle()
-            AddShapeAtViewport(Sub(p) _documentService.AddCircle(_currentDocument, p, 50.0F))
-        End Sub
-
-        Private Sub AddEllipse()
-            AddShapeAtViewport(Sub(p) _documentService.AddEllipse(_currentDocument, p, CoreTypes.CreateVec2(60.0F, 40.0F)))
-        End Sub
-
         Private Sub AddCapsule()
-            AddShapeAtViewport(Sub(p) _documentService.AddCapsule(_currentDocument, p, CoreTypes.CreateVec2(120.0F, 28.0F)))
+            AddShapeAtViewport(Sub(p) AddCapsule(p.X, p.Y))
         End Sub
 
         Private Sub AddAnnulus()
-            AddShapeAtViewport(Sub(p) _documentService.AddAnnulus(_currentDocument, p, 60.0F, 32.0F))
-        End Sub
-
-        Private Sub AddRect()
-            AddShapeAtViewport(Sub(p) _documentService.AddRectangle(_currentDocument, p, CoreTypes.CreateVec2(100.0F, 80.0F), 0.0F))
-        End Sub
-
-        ''' <summary>Adds a closed path in the shape of the 100 by 100 rectangle template.</summary>
-        Private Sub AddPolyCurve()
-            AddShapeAtViewport(Sub(p) _documentService.AddPolyCurveNode(_currentDocument, p, New List(Of Vec2)(RectTemplates.Rect12)))
+            AddShapeAtViewport(Sub(p) AddAnnulus(p.X, p.Y))
         End Sub
 
         Private Sub AddBezier()
             AddShapeAtViewport(Sub(p) _documentService.AddBezier(_currentDocument, p, CoreTypes.CreateVec2(-50, 0), CoreTypes.CreateVec2(0, 50), CoreTypes.CreateVec2(50, 0), 10))
-        End Sub
-
-        Private Sub AddText()
-            AddShapeAtViewport(Sub(p) _documentService.AddText(_currentDocument, p, "Text", 50))
         End Sub
 
         ''' <summary>
