@@ -1,6 +1,5 @@
 Imports System.Drawing.Imaging
 Imports System.IO
-Imports System.Windows.Media.Imaging
 
 ''' <summary>
 ''' Turns GDI+ bitmaps into WPF image sources.

@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports PhantomCanvas.Core.Common
-
 ''' <summary>
 ''' Colour picker used by the main window's swatch buttons. It opens the colour sliders as a modal
 ''' dialog and hands back the colour they show when Apply is pressed.
