@@ -299,6 +299,36 @@ Public Class ViewModelTests
     End Sub
 
     <Fact>
+    Public Sub Glow_TurnedOnAlone_StartsFromTheCardValues_AndTintsTheFrameBesideTheShape()
+        Dim vm = NewViewModel()
+        AddAt(vm, vm.AddCircleCommand, 0, 0)
+        vm.SetViewportTransform(0, 0, 0.25F)
+        Dim before = Render(vm)
+
+        vm.GlowEnabled = True
+        Dim after = Render(vm)
+
+        ' The circle ends at pixel 44.5; the glow reaches past it.
+        Assert.Equal(vm.CurrentDocument.BackgroundColor.ToUInt32(), Pixel(before, 46, 24))
+        Assert.NotEqual(Pixel(before, 46, 24), Pixel(after, 46, 24))
+    End Sub
+
+    <Fact>
+    Public Sub MoveControlPoint_OnATurnedBezier_MovesThePointByTheWorldDelta()
+        Dim vm = NewViewModel()
+        Dim bezier = AddAt(vm, vm.AddBezierCommand, 0, 0)
+        vm.SelectNode(bezier.Id)
+        bezier.Rotation = 90
+        Dim start = vm.GetSelectedControlPoints()(1).WorldPosition
+
+        vm.MoveControlPoint(bezier.Id, 1, New Vec2(20, 0))
+
+        Dim moved = vm.GetSelectedControlPoints()(1).WorldPosition
+        Assert.Equal(start.X + 20, moved.X, 0.01F)
+        Assert.Equal(start.Y, moved.Y, 0.01F)
+    End Sub
+
+    <Fact>
     Public Sub SaveNewAndLoadProject_BringTheDocumentBack()
         Dim vm = NewViewModel()
         Dim id = AddAt(vm, vm.AddCircleCommand, 25, -15).Id

@@ -38,20 +38,20 @@ Namespace ViewModels
 #Region "Document Properties"
 
         Private _shadowEnabled As Boolean
-        Private _shadowOffsetX, _shadowOffsetY, _shadowSoftness, _shadowOpacity As Single
-        Private _shadowColor As ColorRgba
+        Private _shadowOffsetX As Single = 2, _shadowOffsetY As Single = 2, _shadowSoftness As Single = 4, _shadowOpacity As Single = 0.75F
+        Private _shadowColor As New ColorRgba(0, 0, 0, 255)
 
         Private _glowEnabled As Boolean
-        Private _glowWidth, _glowIntensity As Single
-        Private _glowColor As ColorRgba
+        Private _glowWidth As Single = 12, _glowIntensity As Single = 0.6F
+        Private _glowColor As New ColorRgba(&H25, &HD4, &HA7, 255)
 
         Private _innerGlowEnabled As Boolean
-        Private _innerGlowWidth, _innerGlowIntensity As Single
-        Private _innerGlowColor As ColorRgba
+        Private _innerGlowWidth As Single = 8, _innerGlowIntensity As Single = 0.4F
+        Private _innerGlowColor As New ColorRgba(&H25, &HD4, &HA7, 255)
 
         Private _innerShadowEnabled As Boolean
-        Private _innerShadowOffsetX, _innerShadowOffsetY, _innerShadowSoftness, _innerShadowOpacity As Single
-        Private _innerShadowColor As ColorRgba
+        Private _innerShadowOffsetX As Single = 2, _innerShadowOffsetY As Single = 2, _innerShadowSoftness As Single = 5, _innerShadowOpacity As Single = 0.5F
+        Private _innerShadowColor As New ColorRgba(&H25, &HD4, &HA7, 255)
 
         Private _liveBrushPreview As Boolean
 

@@ -173,18 +173,21 @@ Partial Public Class ModularMainViewModel
             Sub()
                 Dim node = _currentDocument.FindNode(nodeId)
                 If node Is Nothing Then Return
+                ' Curve points sit in the node's frame: the world delta is turned back by the node's
+                ' rotation, as for the PolyNode vertices below.
+                Dim localDelta = RotatePoint(deltaWorld, -node.Rotation)
 
                 If TypeOf node Is BezierNode Then
                     Dim bezier = CType(node, BezierNode)
                     ' An out-of-range index leaves the points unchanged, but the dirty flag,
                     ' geometry touch and notifications below still run.
                     If index >= 0 AndAlso index < bezier.Points.Count Then
-                        bezier.Points(index) += deltaWorld
+                        bezier.Points(index) += localDelta
                     End If
                 ElseIf TypeOf node Is PolyCurveNode Then
                     Dim pcn = CType(node, PolyCurveNode)
                     If index >= 0 AndAlso index < pcn.Points.Count Then
-                        pcn.Points(index) += deltaWorld
+                        pcn.Points(index) += localDelta
                     End If
                 ElseIf TypeOf node Is PolyNode Then
                     Dim poly = CType(node, PolyNode)
