@@ -173,8 +173,8 @@ Partial Public Class ModularMainViewModel
             Sub()
                 Dim node = _currentDocument.FindNode(nodeId)
                 If node Is Nothing Then Return
-                ' Curve points sit in the node's frame: the world delta is turned back by the node's
-                ' rotation, as for the PolyNode vertices below.
+                ' Points and vertices sit in the node's frame: the world delta is turned back by the
+                ' node's rotation.
                 Dim localDelta = RotatePoint(deltaWorld, -node.Rotation)
 
                 If TypeOf node Is BezierNode Then
@@ -192,20 +192,7 @@ Partial Public Class ModularMainViewModel
                 ElseIf TypeOf node Is PolyNode Then
                     Dim poly = CType(node, PolyNode)
                     If index >= 0 AndAlso index < poly.Vertices.Count Then
-                        Dim node_ = poly
-                        If node_.Rotation = 0 AndAlso node_.Scale = 1.0F Then
-                            ' No transform on the node: raw space is world space.
-                            poly.Vertices(index) += deltaWorld
-                        Else
-                            ' Inverse-rotate the world delta back into the node's local space.
-                            Dim rad = -node_.Rotation * 3.14159265 / 180.0
-                            Dim cosR = CSng(Math.Cos(rad))
-                            Dim sinR = CSng(Math.Sin(rad))
-                            Dim rawDelta = New Vec2(
-                            deltaWorld.X * cosR - deltaWorld.Y * sinR,
-                            deltaWorld.X * sinR + deltaWorld.Y * cosR)
-                            poly.Vertices(index) += rawDelta
-                        End If
+                        poly.Vertices(index) += localDelta
                     End If
                 End If
 
