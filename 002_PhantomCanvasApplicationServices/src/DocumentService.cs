@@ -250,20 +250,17 @@ public class DocumentService : IDocumentService
             if (node != null && !node.Locked)
             {
                 node.Rotation += deltaRotation;
-                if (pivotPoint != null)
+                var relativePos = node.Position - pivot;
+                if (relativePos.Length > 0.001f)
                 {
-                    var relativePos = node.Position - pivot;
-                    if (relativePos.Length > 0.001f)
-                    {
-                        var radians = deltaRotation * MathF.PI / 180f;
-                        var cos = MathF.Cos(radians);
-                        var sin = MathF.Sin(radians);
-                        var rotated = new Vec2(
-                            relativePos.X * cos - relativePos.Y * sin,
-                            relativePos.X * sin + relativePos.Y * cos
-                        );
-                        node.Position = pivot + rotated;
-                    }
+                    var radians = deltaRotation * MathF.PI / 180f;
+                    var cos = MathF.Cos(radians);
+                    var sin = MathF.Sin(radians);
+                    var rotated = new Vec2(
+                        relativePos.X * cos - relativePos.Y * sin,
+                        relativePos.X * sin + relativePos.Y * cos
+                    );
+                    node.Position = pivot + rotated;
                 }
             }
         }
@@ -283,6 +280,12 @@ public class DocumentService : IDocumentService
 
                 if (node is CircleNode circle) circle.Radius *= Math.Max(scaleFactor.X, scaleFactor.Y);
                 else if (node is RectNode rect) rect.Size = new Vec2(rect.Size.X * scaleFactor.X, rect.Size.Y * scaleFactor.Y);
+                else if (node is CapsuleNode capsule) capsule.Size = new Vec2(capsule.Size.X * scaleFactor.X, capsule.Size.Y * scaleFactor.Y);
+                else if (node is AnnulusNode annulus)
+                {
+                    annulus.OuterRadius *= Math.Max(scaleFactor.X, scaleFactor.Y);
+                    annulus.InnerRadius *= Math.Max(scaleFactor.X, scaleFactor.Y);
+                }
                 else if (node is EllipseNode ellipse) ellipse.Radii = new Vec2(ellipse.Radii.X * scaleFactor.X, ellipse.Radii.Y * scaleFactor.Y);
                 else if (node is RegularPolygonNode poly) poly.Radius *= Math.Max(scaleFactor.X, scaleFactor.Y);
                 else if (node is BezierNode bezier) 
