@@ -10,6 +10,7 @@ namespace PhantomCanvas.Infrastructure.Services
         private readonly int _height;
         private readonly int _fps;
         private long _moviOffset;
+        private bool _closed;
         private readonly List<uint> _frameOffsets = new();
         private readonly List<uint> _frameSizes = new();
 
@@ -86,6 +87,9 @@ namespace PhantomCanvas.Infrastructure.Services
 
         public void Close()
         {
+            if (_closed)
+                return;
+            _closed = true;
             long moviEndOffset = _writer.BaseStream.Position;
 
             _writer.Write(Encoding.ASCII.GetBytes("idx1"));
