@@ -19,6 +19,8 @@ public static class MediaFoundationVideo
     internal const uint FirstVideoStream = unchecked((uint)-4);
     // MF_SOURCE_READERF_ENDOFSTREAM
     private const uint EndOfStream = 2;
+    // MF_SOURCE_READERF_CURRENTMEDIATYPECHANGED
+    private const uint CurrentMediaTypeChanged = 0x20;
 
     /// Average bit rate for H.264 at these dimensions.
     public static uint BitRate(int width, int height, int fps) =>
@@ -60,6 +62,26 @@ public static class MediaFoundationVideo
             {
                 Check(Vt.ReadSample(reader, FirstVideoStream, out var flags,
                     out var time, out var sample), "decode a frame");
+                if ((flags & CurrentMediaTypeChanged) != 0)
+                {
+                    Release(type);
+                    type = IntPtr.Zero;
+                    Check(Vt.GetCurrentMediaType(reader, FirstVideoStream, out type),
+                        "read the output type");
+                    frameSize = Vt.GetUInt64(type, Guids.FrameSize);
+                    int w = (int)(frameSize >> 32), h = (int)(frameSize & 0xFFFFFFFF);
+                    if (frames.Count > 0 && (w != width || h != height))
+                    {
+                        Release(sample);
+                        throw new InvalidDataException(
+                            "The video changes its frame size partway through.");
+                    }
+                    width = w;
+                    height = h;
+                    stride = Vt.TryGetUInt32(type, Guids.DefaultStride, out s)
+                        ? (int)s
+                        : width * 4; // no stride attribute: rows are packed
+                }
                 if (sample != IntPtr.Zero)
                 {
                     try
