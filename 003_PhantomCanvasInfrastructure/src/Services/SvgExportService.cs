@@ -138,6 +138,7 @@ public sealed class SvgExportService
             {
                 index++;
                 if (!layer.Visible) continue;
+                _seen.Clear();
                 string label = string.IsNullOrEmpty(layer.Name) ? $"Layer {index}" : layer.Name;
                 body.Append($"<g id='layer-{index}' inkscape:groupmode='layer' inkscape:label='{Escape(label)}'")
                     .Append(LayerBlend(layer, label))
