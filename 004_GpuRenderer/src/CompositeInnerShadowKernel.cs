@@ -8,7 +8,7 @@ namespace GpuRenderer;
 /// </summary>
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
 [GeneratedComputeShaderDescriptor]
-public readonly struct CompositeInnerShadowKernel : IComputeShader
+public readonly partial struct CompositeInnerShadowKernel : IComputeShader
 {
     public readonly ReadWriteBuffer<uint> output;
     public readonly ReadWriteBuffer<float> blurredInside;  // blurred inside mask
