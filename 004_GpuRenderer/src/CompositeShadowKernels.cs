@@ -7,7 +7,7 @@ namespace GpuRenderer;
 
 [GeneratedComputeShaderDescriptor]
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
-public readonly struct CompositeLongShadowKernel(
+public readonly partial struct CompositeLongShadowKernel(
     ReadWriteBuffer<uint> output,
     ReadWriteBuffer<float> distances,
     int width,
@@ -92,7 +92,7 @@ public readonly struct CompositeLongShadowKernel(
 
 [GeneratedComputeShaderDescriptor]
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
-public readonly struct CompositeRippleKernel(
+public readonly partial struct CompositeRippleKernel(
     ReadWriteBuffer<uint> output,
     ReadWriteBuffer<float> distances,
     int width,
