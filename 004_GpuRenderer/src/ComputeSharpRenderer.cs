@@ -683,8 +683,8 @@ public sealed class ComputeSharpRenderer : IDisposable
                         device.For(width, height, new GaussianBlurKernel(rwOut2, rwWork, width, height, blurRadius, sigma, horizontal: true));
                         device.For(width, height, new GaussianBlurKernel(rwWork, rwOut2, width, height, blurRadius, sigma, horizontal: false));
                     }
-                    int offsetXPx = (int)offX;
-                    int offsetYPx = (int)offY;
+                    int offsetXPx = OffsetPixels(offX, zoom);
+                    int offsetYPx = OffsetPixels(offY, zoom);
                     device.For(width, height, new CompositeMaskedColorKernel(rwOut, rwWork, width, height, offsetXPx, offsetYPx, opacity, colC));
                 }
                 else if (type < 2.5f)
@@ -737,7 +737,7 @@ public sealed class ComputeSharpRenderer : IDisposable
                     }
                     device.For(width, height, new BuildInsideMaskKernel(rwOut2, rwDist, width, height));
                     device.For(width, height, new CompositeInnerShadowKernel(rwOut, rwWork, rwOut2, width, height,
-                        (int)i_offX, (int)i_offY, i_opacity, i_colC));
+                        OffsetPixels(i_offX, zoom), OffsetPixels(i_offY, zoom), i_opacity, i_colC));
                 }
             }
         }
