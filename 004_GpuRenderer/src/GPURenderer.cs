@@ -16,7 +16,7 @@ namespace GpuRenderer;
 /// </summary>
 [GeneratedComputeShaderDescriptor]
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
-public readonly struct ColorOverlayToLayerKernel(
+public readonly partial struct ColorOverlayToLayerKernel(
     ReadWriteBuffer<uint> layer,
     int width, int height,
     float opacity, uint color) : IComputeShader
@@ -56,7 +56,7 @@ public readonly struct ColorOverlayToLayerKernel(
 /// </summary>
 [GeneratedComputeShaderDescriptor]
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
-public readonly struct GradientOverlayToLayerKernel(
+public readonly partial struct GradientOverlayToLayerKernel(
     ReadWriteBuffer<uint> layer,
     int width, int height,   // layer dimensions in pixels
     float zoom, float offsetX, float offsetY,
