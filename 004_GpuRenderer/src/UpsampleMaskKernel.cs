@@ -7,7 +7,7 @@ namespace GpuRenderer;
 /// </summary>
 [ThreadGroupSize(DefaultThreadGroupSizes.XY)]
 [GeneratedComputeShaderDescriptor]
-public readonly struct UpsampleMaskKernel : IComputeShader
+public readonly partial struct UpsampleMaskKernel : IComputeShader
 {
     public readonly ReadWriteBuffer<float> output;
     public readonly ReadWriteBuffer<float> input;
