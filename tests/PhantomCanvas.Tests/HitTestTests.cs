@@ -18,6 +18,7 @@ public class HitTestTests
         { "Annulus", new(45, 0), new(0, 0) },
         { "RegularPolygon", new(25, 0), new(35, 0) },
         { "Bezier", new(0, 25), new(0, 35) },
+        { "StraightBezier", new(0, 4), new(0, 6) },
         { "Stroke", new(0, 4), new(0, 6) },
         { "Poly", new(45, 0), new(55, 0) },
         { "PolyCurve", new(45, 0), new(55, 0) },
@@ -37,6 +38,7 @@ public class HitTestTests
             case "Annulus": return new AnnulusNode { OuterRadius = 60, InnerRadius = 30 };
             case "RegularPolygon": return new RegularPolygonNode { Sides = 3, Radius = 60 };
             case "Bezier": return new BezierNode { Thickness = 10 };
+            case "StraightBezier": return new BezierNode { Thickness = 10, Points = [new(-50, 0), new(0, 0), new(50, 0)] };
             case "Stroke":
                 var stroke = new StrokeNode { Thickness = 10 };
                 stroke.Segments.Add(new StrokeNode.Segment(new(-50, 0), new(50, 0)));

@@ -20,6 +20,15 @@ public class BezierNode : SdfNode
         Vec2 d = A - pos;
 
         float kk = 1f / (b.X * b.X + b.Y * b.Y);
+        if (!float.IsFinite(kk))
+        {
+            Vec2 pa = pos - A;
+            Vec2 ca = C - A;
+            float caca = ca.X * ca.X + ca.Y * ca.Y;
+            if (caca <= 0f) return pa.Length;
+            float ts = Math.Clamp((pa.X * ca.X + pa.Y * ca.Y) / caca, 0f, 1f);
+            return (pa - ca * ts).Length;
+        }
         float kx = kk * (a.X * b.X + a.Y * b.Y);
         float ky = kk * (2f * (a.X * a.X + a.Y * a.Y) + (d.X * b.X + d.Y * b.Y)) / 3f;
         float kz = kk * (d.X * a.X + d.Y * a.Y);
