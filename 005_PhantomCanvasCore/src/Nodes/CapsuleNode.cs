@@ -38,6 +38,13 @@ public class CapsuleNode : SdfNode
     public override Aabb GetBounds()
     {
         Vec2 ext = new Vec2(Size.X * 0.5f * Scale, Size.Y * 0.5f * Scale);
+        if (System.Math.Abs(Rotation) > 0.001f)
+        {
+            float rad = Rotation * MathF.PI / 180f;
+            float c = MathF.Abs(MathF.Cos(rad));
+            float s = MathF.Abs(MathF.Sin(rad));
+            ext = new Vec2(ext.X * c + ext.Y * s, ext.X * s + ext.Y * c);
+        }
         return new Aabb(Position.X - ext.X, Position.Y - ext.Y, Position.X + ext.X, Position.Y + ext.Y);
     }
 
