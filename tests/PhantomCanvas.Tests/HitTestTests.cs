@@ -73,6 +73,9 @@ public class HitTestTests
 
         Assert.True(node.EvaluateSdf(World(inside)) < 0, "inside");
         Assert.True(node.EvaluateSdf(World(outside)) > 0, "outside");
+        var bounds = node.GetBounds();
+        Vec2 at = World(inside);
+        Assert.True(at.X >= bounds.Min.X && at.X <= bounds.Max.X && at.Y >= bounds.Min.Y && at.Y <= bounds.Max.Y, "bounds");
     }
 
     [Fact]

@@ -36,6 +36,10 @@ public class RectNode : SdfNode
     public override Aabb GetBounds()
     {
         Vec2 ext = Size * 0.5f * Scale;
+        float rad = Rotation * MathF.PI / 180f;
+        float c = System.Math.Abs(MathF.Cos(rad));
+        float s = System.Math.Abs(MathF.Sin(rad));
+        ext = new Vec2(ext.X * c + ext.Y * s, ext.X * s + ext.Y * c);
         return new Aabb(Position.X - ext.X, Position.Y - ext.Y, Position.X + ext.X, Position.Y + ext.Y);
     }
 
