@@ -57,14 +57,17 @@ public class StrokeNode : SdfNode
             d = MathF.Min(d, sdSeg);
         }
 
-        return d * Scale;
+        return d * MathF.Abs(Scale);
     }
 
     public override Aabb GetBounds()
     {
         if (Segments.Count == 0) return new Aabb(Position, Position);
 
-        float r = MathF.Max(0.0005f, Thickness * 0.5f) * Scale;
+        float r = MathF.Max(0.0005f, Thickness * 0.5f) * MathF.Abs(Scale);
+        float rad = Rotation * MathF.PI / 180f;
+        float c = MathF.Cos(rad);
+        float s = MathF.Sin(rad);
         float minX = float.PositiveInfinity;
         float minY = float.PositiveInfinity;
         float maxX = float.NegativeInfinity;
@@ -72,10 +75,10 @@ public class StrokeNode : SdfNode
 
         foreach (var seg in Segments)
         {
-            float ax = seg.A.X * Scale;
-            float ay = seg.A.Y * Scale;
-            float bx = seg.B.X * Scale;
-            float by = seg.B.Y * Scale;
+            float ax = (seg.A.X * c - seg.A.Y * s) * Scale;
+            float ay = (seg.A.X * s + seg.A.Y * c) * Scale;
+            float bx = (seg.B.X * c - seg.B.Y * s) * Scale;
+            float by = (seg.B.X * s + seg.B.Y * c) * Scale;
 
             minX = MathF.Min(minX, MathF.Min(ax, bx) - r);
             minY = MathF.Min(minY, MathF.Min(ay, by) - r);
