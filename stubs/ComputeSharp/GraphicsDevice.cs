@@ -1,5 +1,5 @@
 // CPU stand-in for the ComputeSharp GPU library, which the package feed does not serve and which
-// needs a DirectX 12 GPU these machines lack. It holds only what 004_GpuRenderer calls. The device is
+// needs a DirectX 12 GPU these machines lack. It holds only what GpuRenderer calls. The device is
 // the CPU: a dispatch runs the shader's own Execute() once per thread id, rows in parallel; buffers are
 // arrays that read out of range as default and drop writes out of range, as a GPU does.
 namespace ComputeSharp;

@@ -1,5 +1,5 @@
 // CPU stand-in for the ComputeSharp GPU library (see GraphicsDevice.cs): the HLSL vector types and
-// intrinsics that 004_GpuRenderer's shaders use, following GPU rules where they differ from .NET
+// intrinsics that GpuRenderer's shaders use, following GPU rules where they differ from .NET
 // (min/max ignore a NaN operand, saturate maps NaN to 0, clamp never throws, round is half to even).
 namespace ComputeSharp;
 
