@@ -2,7 +2,7 @@ Imports Xunit
 Imports Phantom_Canvas
 Imports PhantomCanvas.Core.Common
 
-' The brush tool's own geometry in MainWindow.6 (module StrokeGeometry), which EndPainting uses
+' The brush tool's own geometry in MainWindow.StrokeGeometry.vb (module StrokeGeometry), which EndPainting uses
 ' to turn a painted stroke into capsule segments.
 Public Class WindowLogicTests
     Private Shared Function Path(ParamArray xy As Single()) As List(Of Vec2)
