@@ -26,8 +26,8 @@ public static class GroupingService
 
         if (members.Count != nodeIds.Count) throw new InvalidOperationException("Group objects that share one layer and parent group.");
         if (layer.Locked || found.Ancestors.Any(g => g.Locked) || members.Any(n => n.Locked)) throw new InvalidOperationException("Unlock the layer and objects before grouping.");
-        if (found.Ancestors.Count + 1 + members.OfType<GroupNode>().Select(g => g.NestingDepth).DefaultIfEmpty(0).Max() > 7)
-            throw new InvalidOperationException($"Groups can be nested at most {7} levels deep.");
+        if (found.Ancestors.Count + 1 + members.OfType<GroupNode>().Select(g => g.NestingDepth).DefaultIfEmpty(0).Max() > GroupNode.MaxNestingDepth)
+            throw new InvalidOperationException($"Groups can be nested at most {GroupNode.MaxNestingDepth} levels deep.");
 
         var style = members[0];
         var group = new GroupNode { Name = NextGroupName(document), BlendMode = style.BlendMode, Smoothing = style.Smoothing, CarveOffset = style.CarveOffset };

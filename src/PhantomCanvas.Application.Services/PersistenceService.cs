@@ -66,7 +66,7 @@ public class PersistenceService : IPersistenceService
                     {
                         if (node.Children == null) throw new InvalidDataException("The project contains a group without a child list.");
                         if (node.Outline is < 0f) throw new InvalidDataException("Group outline width cannot be negative.");
-                        if (depth >= 7)
+                        if (depth >= GroupNode.MaxNestingDepth)
                             throw new InvalidDataException("Groups can be nested at most 7 levels deep.");
                         ValidateNodes(node.Children, depth + 1);
                     }

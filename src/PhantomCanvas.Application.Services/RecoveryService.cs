@@ -70,7 +70,7 @@ public sealed class RecoveryService : IDisposable
     {
         ObjectDisposedException.ThrowIf(_disposed, this);
         string content = PersistenceService.SerializeProject(document, validate: true);
-        if (Encoding.UTF8.GetByteCount(content) > 64L * 1024 * 1024)
+        if (Encoding.UTF8.GetByteCount(content) > PersistenceService.MaximumProjectBytes)
             throw new InvalidDataException("This recovery project exceeds the 64 MB project size limit.");
         return SaveContentAsync(content);
     }

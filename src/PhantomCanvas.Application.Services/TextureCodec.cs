@@ -29,8 +29,8 @@ public static class TextureCodec
     {
         if (format != Format)
             throw new InvalidDataException($"Texture format '{format}' is not supported.");
-        if (width < 1 || height < 1 || width > 4096 || height > 4096)
-            throw new InvalidDataException($"Texture size {width}×{height} is out of range (1-{4096} per side).");
+        if (width < 1 || height < 1 || width > ImageTexture.MaxSide || height > ImageTexture.MaxSide)
+            throw new InvalidDataException($"Texture size {width}×{height} is out of range (1-{ImageTexture.MaxSide} per side).");
 
         byte[] compressed;
         try { compressed = Convert.FromBase64String(data); }
