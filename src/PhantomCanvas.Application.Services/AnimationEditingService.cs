@@ -134,7 +134,7 @@ public static class AnimationEditingService
         var candidates = new List<(SdfNode, AnimationProperty)>();
         foreach (var node in CaptureTargets(document, nodeIds))
         {
-            var existingTypeIds = document.Timeline.Tracks
+            var existingProperties = document.Timeline.Tracks
                 .Where(t => t.TargetNodeId == node.Id &&
                     GetBindingProblem(document, t) is null)
                 .Select(t => AnimationProperties.Find(t.TargetProperty))
@@ -143,7 +143,7 @@ public static class AnimationEditingService
             foreach (var property in AnimationProperties.ForNode(node)
                          .Where(p => AnimationProperties.CaptureByDefault(p, node)))
             {
-                var overlaps = existingTypeIds.Where(p => p.Id != property.Id &&
+                var overlaps = existingProperties.Where(p => p.Id != property.Id &&
                     AnimationProperties.Overlaps(p, property, node)).ToArray();
                 if (overlaps.Length == 0)
                 {
@@ -248,16 +248,16 @@ public static class AnimationEditingService
             plans.Add((current, desired));
         }
         var results = new List<AnimationKeyEditResult>();
-        foreach (var (current, keys) in plans)
+        foreach (var (current, desired) in plans)
         {
-            var track = current ?? keys;
+            var track = current ?? desired;
             if (current is null)
             {
                 document.Timeline.Tracks.Add(track);
             }
             else
             {
-                track.ReplaceKeyframes(keys.GetKeyframes());
+                track.ReplaceKeyframes(desired.GetKeyframes());
             }
             results.Add(new AnimationKeyEditResult(track, Array.AsReadOnly([time])));
         }

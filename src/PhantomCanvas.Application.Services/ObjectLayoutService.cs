@@ -66,11 +66,11 @@ public static class ObjectLayoutService
         {
             var t = targets[i];
             double desired = gaps ? previousEdge : start + i * step;
-            double current = i == 0 || i == targets.Length - 1 ? 0
+            double delta = i == 0 || i == targets.Length - 1 ? 0
                 : desired - (gaps ? AxisMin(t.Bounds) : AxisCenter(t.Bounds));
-            if (Math.Abs(current) < 0.00001) current = 0;
+            if (Math.Abs(delta) < 0.00001) delta = 0;
             candidates.Add((t, SceneCoordinates.TranslateInWorld(t.Frame, t.Node.Position,
-                horizontal ? current : 0, horizontal ? 0 : current)));
+                horizontal ? delta : 0, horizontal ? 0 : delta)));
             if (gaps) previousEdge += AxisMax(t.Bounds) - AxisMin(t.Bounds) + step;
         }
         return Publish(document, candidates);

@@ -134,8 +134,7 @@ public class PersistenceService : IPersistenceService
             doc.Layers.Clear();
             foreach (var ld in Layers)
             {
-                var layer = ld.ToCore();
-                doc.Layers.Add(layer);
+                doc.Layers.Add(ld.ToCore());
             }
             if (doc.Layers.Count == 0) doc.AddLayer("Layer 1");
             return doc;
@@ -295,8 +294,7 @@ public class PersistenceService : IPersistenceService
             var layer = new Layer { Id = Id, Name = Name, Visible = Visible, Locked = Locked, Transform = Translation.ToCore(), Rotation = Rotation, BlendMode = (LayerBlendMode)BlendMode };
             foreach (var ndto in Nodes)
             {
-                var node = ndto.ToCore();
-                layer.AddNode(node);
+                layer.AddNode(ndto.ToCore());
             }
             if (Effects is not null)
             {

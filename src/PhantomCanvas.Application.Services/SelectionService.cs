@@ -75,8 +75,7 @@ public sealed class SelectionService : ISelectionService
         var result = HitTest(document, screenPoint, viewportWidth, viewportHeight);
         if (result.Node != null)
         {
-            var nodeId = result.Node.Id;
-            SelectNode(document, nodeId, addOrToggle);
+            SelectNode(document, result.Node.Id, addOrToggle);
         }
         else if (!addOrToggle)
         {

@@ -285,9 +285,7 @@ public sealed class TransformService : ITransformService
                         stk.Segments.Clear();
                         foreach (var seg in snap.StrokeSegments)
                         {
-                            Vec2 a = seg.Item1;
-                            Vec2 b = seg.Item2;
-                            stk.Segments.Add(new StrokeNode.Segment(a, b));
+                            stk.Segments.Add(new StrokeNode.Segment(seg.Item1, seg.Item2));
                         }
                     }
                     break;
