@@ -39,8 +39,8 @@ Partial Public Class MainWindow
         _isPainting = False
 
         ' ── 1. Simplify raw pixel history (RDP) BEFORE removing the preview ─
-        Dim _simplifiedWorld As List(Of Vec2) = Nothing
-        ' Any failure while simplifying leaves _simplifiedWorld as Nothing, and the stroke is then
+        Dim simplifiedWorld As List(Of Vec2) = Nothing
+        ' Any failure while simplifying leaves simplifiedWorld as Nothing, and the stroke is then
         ' built from the raw points.
         Try
             ' With fewer than 3 points there is nothing to drop, so simplification is skipped.
@@ -49,12 +49,12 @@ Partial Public Class MainWindow
                 ' world units by dividing by zoom, and never below 0.5. For example, brush 8 at
                 ' zoom 2 gives 8 × 0.25 / 2 = 1; brush 2 at zoom 4 gives 0.125, which is raised to
                 ' 0.5.
-                Dim _rdpEps = Math.Max(0.5F, _viewModel.BrushSize * 0.25F /
+                Dim rdpEps = Math.Max(0.5F, _viewModel.BrushSize * 0.25F /
                                   Math.Max(0.0001F, _viewModel.CurrentDocument.ViewportZoom))
-                _simplifiedWorld = Rdp(_strokePoints, _rdpEps)
+                simplifiedWorld = Rdp(_strokePoints, rdpEps)
             End If
         Catch
-            _simplifiedWorld = Nothing
+            simplifiedWorld = Nothing
         End Try
 
         ' The preview node leaves the layer before the final stroke is placed, so the layer never
@@ -69,8 +69,8 @@ Partial Public Class MainWindow
         Try
             ' A simplified result with fewer than 2 points is not used; the fallback is a copy of
             ' the raw history.
-            Dim source As List(Of Vec2) = If(_simplifiedWorld IsNot Nothing AndAlso _simplifiedWorld.Count >= 2,
-            _simplifiedWorld,
+            Dim source As List(Of Vec2) = If(simplifiedWorld IsNot Nothing AndAlso simplifiedWorld.Count >= 2,
+            simplifiedWorld,
             New List(Of Vec2)(_strokePoints))
             ' A click without movement (one point) ends the gesture without adding any node.
             If source.Count >= 2 Then

@@ -557,7 +557,7 @@ Partial Public Class MainWindow
             _bmp.Lock()
             Try
                 Dim stride As Integer = _bmp.BackBufferStride
-                Dim pFront As IntPtr = _bmp.BackBuffer
+                Dim backBuffer As IntPtr = _bmp.BackBuffer
 
                 ' The whole document is rendered into _frame every time. Only the copy to the
                 ' bitmap is limited, to one box around all queued regions, so two far-apart
@@ -566,7 +566,7 @@ Partial Public Class MainWindow
                 If dirtyBounds.HasValue Then
                     Dim pr = WorldRectToPixelRect(dirtyBounds.Value)
                     If pr.Width > 0 AndAlso pr.Height > 0 Then
-                        PixelBlit.CopyRect(localFrame, lw, hh, pFront, stride, pr.X, pr.Y, pr.Width, pr.Height)
+                        PixelBlit.CopyRect(localFrame, lw, hh, backBuffer, stride, pr.X, pr.Y, pr.Width, pr.Height)
                         _bmp.AddDirtyRect(pr)
                     End If
                 Else

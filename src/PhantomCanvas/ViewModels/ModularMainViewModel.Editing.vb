@@ -451,7 +451,7 @@ Partial Public Class ModularMainViewModel
         Dim kappa As Single = 0.5522848F * radius
         ' Unlike the other shapes, this one is centred on the current selection rather than the
         ' viewport offset.
-        Dim pentagonCenter = GetSelectionCenter()
+        Dim circleCenter = GetSelectionCenter()
         ' Twelve points laid out in the PolyCurve pattern: anchors at indices 0, 3, 6 and 9 are
         ' (r,0), (0,r), (-r,0) and (0,-r), each followed by two handles.
         Dim circlePoints As New List(Of Vec2) From {
@@ -469,7 +469,7 @@ Partial Public Class ModularMainViewModel
             New Vec2(radius, -kappa)
         }
         _currentDocument.ActiveLayerId = _activeLayer?.Id
-        PlaceAddedNodes(Sub() _documentService.AddPolyCurveNode(_currentDocument, pentagonCenter, circlePoints))
+        PlaceAddedNodes(Sub() _documentService.AddPolyCurveNode(_currentDocument, circleCenter, circlePoints))
     End Sub
 
     Private Sub OnAddRect12()

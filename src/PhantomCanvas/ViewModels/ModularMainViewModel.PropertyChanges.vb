@@ -525,28 +525,28 @@ Namespace ViewModels
                               End If
 
                               ' Centroid, with the points made relative to it
-                              Dim camX As Single = 0, camY As Single = 0
+                              Dim centroidX As Single = 0, centroidY As Single = 0
                               ' The centroid is the plain mean of the points. For example, (0,0),
                               ' (10,0) and (10,10) give (6.67, 3.33), and the relative points
                               ' become (-6.67,-3.33), (3.33,-3.33) and (3.33,6.67).
                               For Each p In points
-                                  camX += p.X
-                                  camY += p.Y
+                                  centroidX += p.X
+                                  centroidY += p.Y
                               Next
-                              camX /= points.Count
-                              camY /= points.Count
+                              centroidX /= points.Count
+                              centroidY /= points.Count
 
-                              Dim vcp As Vec2 = CoreTypes.CreateVec2(camX, camY)
+                              Dim centroid As Vec2 = CoreTypes.CreateVec2(centroidX, centroidY)
                               Dim relPoints As New List(Of Vec2)()
                               For Each p In points
-                                  relPoints.Add(CoreTypes.CreateVec2(p.X - camX, p.Y - camY))
+                                  relPoints.Add(CoreTypes.CreateVec2(p.X - centroidX, p.Y - centroidY))
                               Next
 
                               ' The document's active layer is set before the add runs, so
                               ' AddPolyNode sees the layer held by this view model. With no active
                               ' layer this assigns Nothing.
                               _currentDocument.ActiveLayerId = _activeLayer?.Id
-                              PlaceAddedNodes(Sub() _documentService.AddPolyNode(_currentDocument, vcp, relPoints))
+                              PlaceAddedNodes(Sub() _documentService.AddPolyNode(_currentDocument, centroid, relPoints))
 
                               ' Reset fill color and force update
                               Dim layer = _activeLayer

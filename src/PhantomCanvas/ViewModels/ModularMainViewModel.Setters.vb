@@ -173,12 +173,12 @@ Namespace ViewModels
         ''' <summary>
         ''' Runs a selection change from the setters below on the UI thread, as one undo step.
         ''' </summary>
-        Private Sub ModflyUI(action As Action)
+        Private Sub EditSelectionOnUiThread(action As Action)
             RunOnUiThread(Sub() ExecuteDocumentEdit("Edit selection", action))
         End Sub
 
         Public Sub SetSelectedName(name As String)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          ' A blank or whitespace-only name leaves the selection's names unchanged.
                          If Not String.IsNullOrWhiteSpace(name) Then
                              UpdateSelectedProperties(name, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -187,7 +187,7 @@ Namespace ViewModels
         End Sub
 
         Public Sub SetSelectedPositionX(x As Single)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          Dim node = GetFirstSelectedNode()
                          If node IsNot Nothing Then
                              ' Y comes from the first selected node, so only X changes relative to
@@ -199,7 +199,7 @@ Namespace ViewModels
         End Sub
 
         Public Sub SetSelectedPositionY(y As Single)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          Dim node = GetFirstSelectedNode()
                          If node IsNot Nothing Then
                              ' X comes from the first selected node, so only Y changes relative to
@@ -211,23 +211,23 @@ Namespace ViewModels
         End Sub
 
         Public Sub SetSelectedRotation(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, rotation:=value))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, rotation:=value))
         End Sub
 
         Public Sub SetSelectedWidth(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedHeight(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedText(text As String)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, text, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, text, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedFontName(fontName As String)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, fontName, Nothing)
                          OnPropertyChanged(NameOf(SelectedFontName))
                      End Sub)
@@ -235,33 +235,33 @@ Namespace ViewModels
 
         Public Sub SetSelectedFontSize(size As Single)
             ' A text node's font size is its radius value.
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, size, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, size, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedSmoothingFlag(enabled As Boolean)
             ' In Visual Basic, CSng(True) is -1 and CSng(False) is 0. This value goes into the
             ' same argument slot as SetSelectedSmoothing.
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CSng(enabled), Nothing, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, CSng(enabled), Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedSmoothing(value As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, value, Nothing, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
         Public Sub SetSelectedStrokeEnabled(enabled As Boolean)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, enabled, Nothing, Nothing, Nothing, Nothing))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, enabled, Nothing, Nothing, Nothing, Nothing))
         End Sub
 
 #End Region
 
 #Region "Color and Line Style"
         Public Sub SetSelectedStrokeWidth(width As Single)
-            ModflyUI(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, strokeWidth:=width))
+            EditSelectionOnUiThread(Sub() UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, strokeWidth:=width))
             OnPropertyChanged(NameOf(SelectedStrokeWidth))
         End Sub
 
         Public Sub SetOpacity(opacity As Single)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          ' The value is clamped to 0–1 before it becomes an alpha byte. For
                          ' example, 1.4 becomes 1, which gives alpha 255.
                          Dim clamped = Math.Clamp(opacity, 0F, 1F)
@@ -308,7 +308,7 @@ Namespace ViewModels
 
 #Region "Group Method"
         Public Sub SetBlendModeForSelection(mode As BlendMode)
-            ModflyUI(Sub()
+            EditSelectionOnUiThread(Sub()
                          ' The blend mode is passed as its integer value. All four operation flags
                          ' are raised because choosing one changes the state of the others.
                          UpdateSelectedProperties(Nothing, Nothing, Nothing, Nothing, Nothing, CInt(mode), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
