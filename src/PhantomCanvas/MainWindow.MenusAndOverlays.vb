@@ -138,7 +138,7 @@ Private Sub OnFitCamera(sender As Object, e As RoutedEventArgs)
         Math.Max(1, ViewportHost.ActualWidth - 80) / cam.Size.X,
         Math.Max(1, ViewportHost.ActualHeight - 80) / cam.Size.Y) * cam.Zoom
     ' The clamp also catches the infinity from a zero camera size, which becomes 800.
-    _viewModel.SetViewportTransform(cam.Position.X, cam.Position.Y, CSng(Math.Clamp(fit, 0.1F, 800)))
+    _viewModel.SetViewportTransform(cam.Position.X, cam.Position.Y, CSng(Math.Clamp(fit, MinZoom, MaxZoom)))
     RequestRender()
 End Sub
 
@@ -451,7 +451,7 @@ Private Sub UpdateSelectionAdorner()
     End If
 
     ' The 0.0001 floor keeps the adorner from dividing by a zero zoom.
-    Dim selZoom As Double = Math.Max(0.0001, CDbl(_viewModel.CurrentDocument.ViewportZoom))
+    Dim selZoom As Double = Math.Max(0.0001, _viewModel.CurrentDocument.ViewportZoom)
     Dim camOffset = _viewModel.CurrentDocument.ViewportOffset
 
     Dim cps = _viewModel.GetSelectedControlPoints()

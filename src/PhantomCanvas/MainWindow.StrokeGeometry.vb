@@ -12,7 +12,6 @@ Partial Public Class MainWindow
         ''' the pivot stays fixed on screen and the turn happens in world units.
         ''' </summary>
         Private Function WorldToScreenWithRotation(ByVal w As Vec2, ByVal pivot As Vec2, ByVal angleDeg As Double) As Point
-            Dim unrotated As Point = WorldToScreenPoint(w)
             ' Degrees to radians. With pivot (0,0), w (1,0) and 90 degrees, the rotated point is
             ' about (0,1).
             Dim rad As Double = angleDeg * Math.PI / 180.0

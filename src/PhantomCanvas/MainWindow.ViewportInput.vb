@@ -534,8 +534,8 @@ Partial Public Class MainWindow
 
         Try
             ' allocate reusable frame buffer
-            Dim w As Long = CLng(_viewModel.ViewportWidth)
-            Dim h As Long = CLng(_viewModel.ViewportHeight)
+            Dim w As Long = _viewModel.ViewportWidth
+            Dim h As Long = _viewModel.ViewportHeight
             Dim pixelCount As Long = w * h
             ' This exit skips the overlay redraw and leaves queued dirty regions for the next
             ' render.
@@ -639,7 +639,7 @@ Partial Public Class MainWindow
         If Math.Sqrt(distSq) < _minSegmentLenWorld Then Return
 
 
-        Dim d As New Vector(CDbl(dxRaw), CDbl(dyRaw))
+        Dim d As New Vector(dxRaw, dyRaw)
         d.Normalize()
         Dim newSeg As Boolean = False
         ' _lastDir is zero only right after StartPainting, so the first accepted move always opens

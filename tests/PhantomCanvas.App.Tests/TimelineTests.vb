@@ -89,13 +89,13 @@ Public Class TimelineTests
     <Fact>
     Public Sub ColorOverlayCardChangesLayerAndFrame()
         _vm.AddCircleCommand.Execute(Nothing)
-        _vm.ViewportWidth = 64
-        _vm.ViewportHeight = 48
-        Dim before(64 * 48 - 1) As UInteger
+        _vm.ViewportWidth = W
+        _vm.ViewportHeight = H
+        Dim before(W * H - 1) As UInteger
         _vm.RenderCurrentDocumentInto(before)
         _vm.ColorOverlayEnabled = True
         Assert.IsType(Of ColorOverlayEffect)(_vm.ActiveLayer.Effects.Single())
-        Dim after(64 * 48 - 1) As UInteger
+        Dim after(W * H - 1) As UInteger
         _vm.RenderCurrentDocumentInto(after)
         Assert.NotEqual(before, after)
     End Sub

@@ -103,7 +103,7 @@ Public Class ViewModelRuleTests
         vm.SelectNode(a.Id)
         vm.SelectNode(b.Id, True)
         vm.GroupCommand.Execute(Nothing)
-        Dim group = CType(vm.ActiveLayer.Nodes.OfType(Of GroupNode)().Single(), GroupNode)
+        Dim group = vm.ActiveLayer.Nodes.OfType(Of GroupNode)().Single()
         vm.EnterGroup(group.Id)
 
         vm.SetViewportTransform(0, 0, 1)

@@ -123,7 +123,7 @@ Namespace ViewModels
             Return exporter.ExportAtlasAsync(
                 _currentDocument,
                 path,
-                Math.Max(0.0001F, CSng(_currentDocument.RenderCamera.Zoom)),
+                Math.Max(0.0001F, _currentDocument.RenderCamera.Zoom),
                 8.0F,
                 sixteenBit,
                 1,

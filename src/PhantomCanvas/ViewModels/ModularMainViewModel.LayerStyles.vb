@@ -148,7 +148,7 @@ Partial Public Class ModularMainViewModel
             If settings.Enabled Then
                 ' The layer receives the Clone result, not the field instance that the setters
                 ' keep editing.
-                _effectsService.SetEffect(Of T)(_activeLayer, DirectCast(CObj(settings.Clone()), T))
+                _effectsService.SetEffect(Of T)(_activeLayer, DirectCast(settings.Clone(), T))
             Else
                 ' Disabling removes the effect from the layer but leaves the other settings in the
                 ' field. Enabling again writes them back unchanged.

@@ -34,7 +34,7 @@ Namespace ViewModels
 #Region "Ripple Effect Property Changes"
         Private Sub OnRippleEnabledChanged(value As Boolean)
             RunOnUiThread(Sub()
-                              DirectCast(_ripple, LayerEffect).Enabled = value
+                              _ripple.Enabled = value
                           End Sub)
         End Sub
 
@@ -80,7 +80,7 @@ Namespace ViewModels
 #Region "Noise Effect Property Changes"
         Private Sub OnNoiseEnabledChanged(value As Boolean)
             RunOnUiThread(Sub()
-                              DirectCast(_noise, LayerEffect).Enabled = value
+                              _noise.Enabled = value
                           End Sub)
         End Sub
 
@@ -119,7 +119,7 @@ Namespace ViewModels
 
         Private Sub OnTextureEnabledChanged(value As Boolean)
             RunOnUiThread(Sub()
-                              DirectCast(_texture, LayerEffect).Enabled = value
+                              _texture.Enabled = value
                           End Sub)
         End Sub
 
@@ -555,7 +555,7 @@ Namespace ViewModels
                               ' opaque whatever the brush alpha is.
                               If layer IsNot Nothing AndAlso layer.Nodes.Count > 0 Then
                                   Dim last = layer.Nodes.Last()
-                                  last.FillColor = New ColorRgba(_brushColor.R, _brushColor.G, _brushColor.B, CByte(255))
+                                  last.FillColor = New ColorRgba(_brushColor.R, _brushColor.G, _brushColor.B, 255)
                               End If
                               ' Layers, the selected nodes and the selected-node properties are
                               ' refreshed after the fill change, so the panels show the final

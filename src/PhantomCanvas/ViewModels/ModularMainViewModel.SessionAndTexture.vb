@@ -248,7 +248,7 @@ Partial Public Class ModularMainViewModel
     ''' for the texture effect. Multi-frame images load their first frame.
     ''' </summary>
     Public Shared Function DecodeTextureFile(path As String) As ImageTexture
-        Const MaxDimension = 4096
+        Const MaxDimension = ImageTexture.MaxSide
         Dim frame As BitmapSource
         Using stream = System.IO.File.OpenRead(path)
             ' OnLoad decodes the pixels while the stream is open. The frame is used after the
