@@ -3,11 +3,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports Microsoft.Win32
-Imports PhantomCanvas.Application.Diagnostics
 Imports PhantomCanvas.Infrastructure
-Imports PhantomCanvas.Core.Inputs
-Imports PhantomCanvas.Core.Model.Primitives
-Imports PhantomCanvas.Infrastructure.Serialization
 Imports PixLic = Pixonix.Licensing
 
 Partial Public Class MainWindow

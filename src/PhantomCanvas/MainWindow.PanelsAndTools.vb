@@ -24,10 +24,10 @@ Partial Public Class MainWindow
 
 
     ' ─────────────────────────────────────────────────────────────────────
-    '  SECTION: 3 — Mouse Events (Down / Move / Up / Wheel / MOVE tool)
+    '  SECTION: Mouse Events (Down / Move / Up / Wheel / MOVE tool)
     ' ─────────────────────────────────────────────────────────────────────
 
-#Region "3 - Mouse Events"
+#Region "Mouse Events"
 
     ' ═══════════════════════════════════════════════════════════════════════════
     '  VIEWPORT — End free-draw gesture on mouse up
@@ -540,10 +540,10 @@ Partial Public Class MainWindow
 #End Region
 
     ' ─────────────────────────────────────────────────────────────────────
-    '  SECTION: 3 — Mouse Events (Down / Move / Up / Wheel / MOVE tool)
+    '  SECTION: Mouse Events (Down / Move / Up / Wheel / MOVE tool)
     ' ─────────────────────────────────────────────────────────────────────
 
-#Region "3b - Move Tool Mouse Events"
+#Region "Move Tool Mouse Events"
     Private Sub Viewport_MouseWheel(sender As Object, e As MouseWheelEventArgs)
         ' Each notch scales by 1.1 or its reciprocal, so one notch in and one out restores the
         ' zoom. A delta of zero counts as zooming out.

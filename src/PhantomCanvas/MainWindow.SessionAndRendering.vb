@@ -12,11 +12,7 @@ Imports System.IO
 Imports PhantomCanvas.Core.Scene
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Common
-Imports PhantomCanvas.Core.Abstractions
-Imports PhantomCanvas.Core.Timeline
 Imports PhantomCanvas.Application.Services
-Imports PhantomCanvas.Application.Session
-Imports PhantomCanvas.Core.Export
 
 Partial Public Class MainWindow
     Inherits Window

@@ -5,22 +5,12 @@ Imports System.Windows.Controls
 Imports System.Windows.Media.Effects
 Imports System.Windows.Threading
 Imports Microsoft.Win32
-Imports Phantom_Canvas.Controls
-Imports Phantom_Canvas.Views.Dialogs
 Imports Pixonix.Licensing
 Imports PhantomCanvas.Application.Services
-Imports PhantomCanvas.Application.Session
-Imports PhantomCanvas.Core.Commands
 Imports PhantomCanvas.Core.Common
 Imports PhantomCanvas.Core.Effects
-Imports PhantomCanvas.Core.Graphics
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Scene
-Imports PhantomCanvas.Core.Services
-Imports PhantomCanvas.Core.Tools
-Imports PhantomCanvas.Infrastructure.Health
-Imports PhantomCanvas.Infrastructure.IO
-Imports PhantomCanvas.Infrastructure.Serialization
 
 Namespace ViewModels
 Partial Public Class ModularMainViewModel

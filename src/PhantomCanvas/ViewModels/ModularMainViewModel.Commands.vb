@@ -1,14 +1,10 @@
-Imports Phantom_Canvas.FileService
 Imports Phantom_Canvas.Interop
 Imports Phantom_Canvas.Interop.CoreTypes
 Imports PhantomCanvas.Application.Services
-Imports PhantomCanvas.Application.Commands
 Imports PhantomCanvas.Core.Common
-Imports PhantomCanvas.Core.Sdf
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Rendering
 Imports PhantomCanvas.Core.Scene
-Imports PhantomCanvas.Core.Easings
 Imports GpuRenderer
 Imports System.ComponentModel
 Imports System.Collections.ObjectModel
@@ -19,7 +15,6 @@ Imports System.Windows.Media
 Imports System.Windows.Threading
 Imports System.Windows.Shapes
 Imports System.Windows.Data
-Imports PhantomCanvas.Core.Renderer
 
 Namespace ViewModels
 

@@ -3,7 +3,6 @@ Imports System.Runtime.CompilerServices
 Imports System.Windows
 Imports System.Windows.Input
 Imports PhantomCanvas.Application.Services
-Imports PhantomCanvas.Core.Export
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Rendering
 Imports PhantomCanvas.Core.Scene

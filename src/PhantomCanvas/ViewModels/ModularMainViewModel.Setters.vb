@@ -2,10 +2,7 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Windows.Input
 Imports Phantom_Canvas.Interop
-Imports Phantom_Canvas.Models
-Imports PhantomCanvas.Core.Commands
 Imports PhantomCanvas.Core.Common
-Imports PhantomCanvas.Core.Interfaces
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Scene
 Imports PhantomCanvas.Infrastructure.Services

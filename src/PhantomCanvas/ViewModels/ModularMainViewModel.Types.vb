@@ -1,14 +1,9 @@
-Imports PhantomCanvas.ViewModels.Editor
-Imports PhantomCanvas.ViewModels
 Imports Prism.Events
 Imports System.ComponentModel
 Imports System.Windows
 Imports PhantomCanvas.Core.Common
 Imports PhantomCanvas.Core.Nodes
 Imports PhantomCanvas.Core.Scene
-Imports PhantomCanvas.Application.Abstractions
-Imports PhantomCanvas.Infrastructure.Interfaces
-Imports PhantomCanvas.Infrastructure.Rendering.Html
 Imports Prism.Commands
 
 Namespace ViewModels
