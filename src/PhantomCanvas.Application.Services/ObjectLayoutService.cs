@@ -118,10 +118,10 @@ public static class ObjectLayoutService
     private static bool Publish(Document document,
         IEnumerable<(ObjectLayoutService.Target Target, PhantomCanvas.Core.Common.Vec2 Position)> candidates)
     {
-        var selected = candidates.ToArray();
+        var moves = candidates.ToArray();
         bool changed = false;
         var layers = new HashSet<Layer>();
-        foreach (var (target, position) in selected)
+        foreach (var (target, position) in moves)
         {
             if (position.Equals(target.Node.Position)) continue;
             target.Node.Position = position;

@@ -416,7 +416,7 @@ public class PersistenceService : IPersistenceService
     private class TextureDto
     {
         // Project images are stored as deflate-compressed ARGB32 pixel data.
-        public string Format { get; set; } = "deflate-argb32";
+        public string Format { get; set; } = TextureCodec.Format;
         public int Width { get; set; }
         public int Height { get; set; }
         public string Data { get; set; } = string.Empty;

@@ -200,13 +200,13 @@ public sealed class TransformService : ITransformService
                             Vec2 noRotA = new(snap.Pivot.X + scaledRelA.X, snap.Pivot.Y + scaledRelA.Y);
                             Vec2 noRotB = new(snap.Pivot.X + scaledRelB.X, snap.Pivot.Y + scaledRelB.Y);
 
-                            float rrX = noRotA.X - newPos.X;
-                            float rrY = noRotA.Y - newPos.Y;
-                            float ssX = noRotB.X - newPos.X;
-                            float ssY = noRotB.Y - newPos.Y;
+                            float offAX = noRotA.X - newPos.X;
+                            float offAY = noRotA.Y - newPos.Y;
+                            float offBX = noRotB.X - newPos.X;
+                            float offBY = noRotB.Y - newPos.Y;
 
-                            Vec2 targetA = new(rrX * inRc - rrY * inRs, rrX * inRs + rrY * inRc);
-                            Vec2 targetB = new(ssX * inRc - ssY * inRs, ssX * inRs + ssY * inRc);
+                            Vec2 targetA = new(offAX * inRc - offAY * inRs, offAX * inRs + offAY * inRc);
+                            Vec2 targetB = new(offBX * inRc - offBY * inRs, offBX * inRs + offBY * inRc);
                             stk.Segments.Add(new StrokeNode.Segment(targetA, targetB));
                         }
                     }

@@ -108,7 +108,7 @@ public static class SdfGlyphLibrary
         if (Provider != null)
         {
             var (segments, advance) = Provider.GetGlyph(fontName, c);
-            float minDist = float.PositiveInfinity;
+            float minDistSq = float.PositiveInfinity;
             float winding = 1.0f;
 
             foreach (var (p1, p2) in segments)
@@ -118,7 +118,7 @@ public static class SdfGlyphLibrary
                 float h = ba.LengthSquared > 0 ? Math.Clamp((pa.X * ba.X + pa.Y * ba.Y) / ba.LengthSquared, 0, 1) : 0;
                 Vec2 dVec = pa - ba * h;
                 float distSq = dVec.LengthSquared;
-                minDist = Math.Min(minDist, distSq);
+                minDistSq = Math.Min(minDistSq, distSq);
 
                 bool upIntersect = p.Y >= p1.Y && p.Y < p2.Y;
                 bool downIntersect = p.Y >= p2.Y && p.Y < p1.Y;
@@ -133,7 +133,7 @@ public static class SdfGlyphLibrary
                 }
             }
 
-            return winding * System.MathF.Sqrt(minDist) * scale;
+            return winding * System.MathF.Sqrt(minDistSq) * scale;
         }
 
         if (c == ' ') return float.PositiveInfinity;
