@@ -715,9 +715,9 @@ public sealed class ComputeSharpRenderer : IDisposable
                 float type = effects[o];
                 if (type >= 2.5f && type < 3.5f)
                 {
-                    uint sshCo = PackRgb(effects[o + 3], effects[o + 4], effects[o + 5]);
+                    uint colI = PackRgb(effects[o + 3], effects[o + 4], effects[o + 5]);
                     device.For(width, height, new CompositeInnerGlowKernel(rwOut, rwDist, width, height,
-                        effects[o + 1], effects[o + 2], zoom, sshCo));
+                        effects[o + 1], effects[o + 2], zoom, colI));
                 }
                 else if (type >= 3.5f && type < 4.5f)
                 {

@@ -119,7 +119,7 @@ internal sealed class RetainedGpuResources : IDisposable
         int Scaled(int index, int stride) => index == int.MaxValue ? index : index / stride;
         var record = Math.Min(Math.Min(Math.Min(Scaled(Upload(_nodes, nodes), 11), Upload(_fill, fill)), Upload(_stroke, stroke)), Upload(_strokeEnabled, strokeEnabled));
         var glyphTextChange = Upload(_text, text);
-        var textChange = Math.Min(record, Scaled(Upload(_textRanges, textRanges), 2));
+        var recordChange = Math.Min(record, Scaled(Upload(_textRanges, textRanges), 2));
         var glyphTableChange = Upload(_glyphTable, glyphTable);
         var glyphSegmentsChange = Upload(_glyphSegments, glyphSegments);
         var polygonPointsChange = Upload(_polygonPoints, polygonPoints);
@@ -127,7 +127,7 @@ internal sealed class RetainedGpuResources : IDisposable
         layer = Math.Min(layer, Upload(_layerCounts, layerCounts));
         layer = Math.Min(layer, Scaled(Upload(_layerTransforms, layerTransforms), 3));
         layer = Math.Min(layer, Upload(_layerBlends, layerBlends));
-        return new(textChange, layer, glyphTextChange, glyphTableChange, glyphSegmentsChange, polygonPointsChange);
+        return new(recordChange, layer, glyphTextChange, glyphTableChange, glyphSegmentsChange, polygonPointsChange);
     }
 
     public void EnsureFrame(int pixels)

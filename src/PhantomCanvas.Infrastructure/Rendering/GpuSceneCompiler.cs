@@ -362,7 +362,7 @@ internal sealed class GpuSceneCompiler
     /// <summary>
     /// Records one node occupies in the flat void-mask array, including group markers.
     /// Strokes and flattened Beziers expand into capsule record chains between a
-    /// ShapeKind.Group/PairIndex begin and end pair.
+    /// ShapeKind.Group/GroupEnd begin and end pair.
     /// </summary>
     internal static int CountRecords(SdfNode node) => node.Visible ? node switch
     {
@@ -415,7 +415,7 @@ internal sealed class GpuSceneCompiler
             int childOffset = 1;
             foreach (var child in group.Children)
                 childOffset += PackNode(child, startIndex + childOffset);
-            WriteRecord(startIndex + childOffset, (int)ShapeKind.PairIndex, 0f, default,
+            WriteRecord(startIndex + childOffset, (int)ShapeKind.GroupEnd, 0f, default,
                         group.Offset, group.Outline, 0f, 0f, 0f, 0f, group.Scale);
             return childOffset + 1;
         }
@@ -485,7 +485,7 @@ internal sealed class GpuSceneCompiler
                         node.FillColor.ToUInt32(), node.StrokeColor.ToUInt32(), node.StrokeEnabled ? 1 : 0);
             index++;
         }
-        WriteRecord(startIndex + index, (int)ShapeKind.PairIndex, 0f, default,
+        WriteRecord(startIndex + index, (int)ShapeKind.GroupEnd, 0f, default,
                     0f, 0f, 0f, 0f, 0f, 0f, 1f);
         return index + 1;
     }

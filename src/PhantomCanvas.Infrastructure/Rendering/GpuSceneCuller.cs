@@ -65,10 +65,10 @@ internal sealed class GpuSceneCuller
         if (layer >= scene.EffectCounts.Length)
             return 0f;
         float reach = 0f;
-        int end = scene.EffectStarts[layer] * 8;
+        int start = scene.EffectStarts[layer] * 8;
         for (int i = 0; i < scene.EffectCounts[layer]; i++)
         {
-            float value = GpuRenderer.ComputeSharpRenderer.OutsideReach(scene.Effects, end + i * 8);
+            float value = GpuRenderer.ComputeSharpRenderer.OutsideReach(scene.Effects, start + i * 8);
             if (float.IsFinite(value))
                 reach = MathF.Max(reach, value);
         }

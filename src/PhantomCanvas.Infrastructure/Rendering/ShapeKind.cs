@@ -14,5 +14,5 @@ internal enum ShapeKind
     Text = SceneLayout.KindText,
     Polygon = SceneLayout.KindPolygon,
     Group = SceneLayout.KindGroupStart,
-    PairIndex = SceneLayout.KindGroupEnd
+    GroupEnd = SceneLayout.KindGroupEnd
 }

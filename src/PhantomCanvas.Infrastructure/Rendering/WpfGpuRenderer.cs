@@ -42,8 +42,8 @@ public class WpfGpuRenderer : IRenderer, IDisposable
     /// <summary>Device-buffer allocations retained across renders (diagnostics).</summary>
     internal int RetainedAllocations => _gpuRenderer.RetainedAllocations;
 
-    /// <summary>Diagnostics: (fullUploads, partialRecordUploads) since this renderer was created.</summary>
-    internal (int FullUploads, int PartialUploads) UploadCounts => _gpuRenderer.UploadCounts;
+    /// <summary>Diagnostics: (uploads, skippedUploads) since this renderer was created.</summary>
+    internal (int Uploads, int SkippedUploads) UploadCounts => _gpuRenderer.UploadCounts;
 
     /// <summary>Diagnostics: host/GPU timing split of the LAST GPU render.</summary>
     internal GpuFrameTimings LastTimings => _gpuRenderer.LastTimings;

@@ -386,9 +386,9 @@ public class AnimationExportService : IAnimationExportService
                     Array.Copy(sprites[s].Pixels, y * sprites[s].Width,
                         sheet, (placed[s].Item2 + y) * sheetWidth + placed[s].Item1, sprites[s].Width);
 
-            var run = viewport.WorldToScreen(new Vec2(0, 0));
+            var pivot = viewport.WorldToScreen(new Vec2(0, 0));
             var metadata = SpriteMetadata(Path.GetFileName(imagePath), Math.Max(1, sheetWidth), Math.Max(1, sheetHeight),
-                width, height, fps, frames, trim, viewport, run, frameSprite, sprites, placed);
+                width, height, fps, frames, trim, viewport, pivot, frameSprite, sprites, placed);
 
             BitmapSource bitmap = BitmapSource.Create(Math.Max(1, sheetWidth), Math.Max(1, sheetHeight), 96, 96,
                 PixelFormats.Bgra32, null, sheet, Math.Max(1, sheetWidth) * 4);

@@ -59,19 +59,19 @@ internal sealed class GifAnimationWriter : IDisposable
 
     private void CopyFrame(BinaryReader reader)
     {
-        var listHeader = ReadBytes(reader, 13);
-        if (System.Text.Encoding.ASCII.GetString(listHeader, 0, 3) != "GIF")
+        var logicalScreen = ReadBytes(reader, 13);
+        if (System.Text.Encoding.ASCII.GetString(logicalScreen, 0, 3) != "GIF")
             throw new InvalidDataException("Invalid GIF encoder output.");
 
-        byte[]? listTable = (listHeader[10] & 0x80) != 0
-            ? ReadBytes(reader, 3 * (1 << ((listHeader[10] & 0x07) + 1)))
+        byte[]? globalColorTable = (logicalScreen[10] & 0x80) != 0
+            ? ReadBytes(reader, 3 * (1 << ((logicalScreen[10] & 0x07) + 1)))
             : null;
 
         if (!_headerWritten)
         {
-            System.Text.Encoding.ASCII.GetBytes("GIF89a").CopyTo(listHeader, 0);
-            _writer.Write(listHeader);
-            if (listTable != null) _writer.Write(listTable);
+            System.Text.Encoding.ASCII.GetBytes("GIF89a").CopyTo(logicalScreen, 0);
+            _writer.Write(logicalScreen);
+            if (globalColorTable != null) _writer.Write(globalColorTable);
             if (_loop)
             {
                 _writer.Write(new byte[] { 0x21, 0xFF, 11 });
@@ -124,11 +124,11 @@ internal sealed class GifAnimationWriter : IDisposable
                         ? ReadBytes(reader, 3 * (1 << ((descriptor[8] & 0x07) + 1)))
                         : null;
                     if (table != null) { _writer.Write(descriptor); _writer.Write(table); }
-                    else if (listTable != null)
+                    else if (globalColorTable != null)
                     {
-                        descriptor[8] = (byte)((descriptor[8] & 0x40) | 0x80 | (listHeader[10] & 0x07));
+                        descriptor[8] = (byte)((descriptor[8] & 0x40) | 0x80 | (logicalScreen[10] & 0x07));
                         _writer.Write(descriptor);
-                        _writer.Write(listTable);
+                        _writer.Write(globalColorTable);
                     }
                     else throw new InvalidDataException("GIF frame has no palette.");
                     _writer.Write(reader.ReadByte());

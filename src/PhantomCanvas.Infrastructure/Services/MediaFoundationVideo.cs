@@ -178,7 +178,7 @@ public static class MediaFoundationVideo
         public static readonly Guid DefaultStride = new("644b4e48-1e02-4516-b0eb-c01ca9d49ac6");
         public static readonly Guid Mpeg2Profile = new("ad76a80b-2d5c-4e0b-b375-64e520137036");
 
-        // MFSourceReader_EnableVideoProcessing
+        // MF_SOURCE_READER_ENABLE_VIDEO_PROCESSING
         public static readonly Guid SourceReaderEnableVideoProcessing =
             new("fb394f3d-ccf1-42ee-bbb3-f9b845d5681d");
     }

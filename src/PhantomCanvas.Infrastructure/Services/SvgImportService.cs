@@ -571,7 +571,7 @@ public sealed class SvgImportService
 
         private SdfNode? Fill(List<Contour> contours, ColorRgba color, bool evenOdd, string target, string? name)
         {
-            var layers = new List<(SdfNode Node, Vec2[] Polygon, Vec2 Interior)>();
+            var areas = new List<(SdfNode Node, Vec2[] Polygon, Vec2 Interior)>();
             foreach (var contour in contours)
             {
                 if (contour.Segments == 0) continue;
@@ -582,34 +582,34 @@ public sealed class SvgImportService
                 node.StrokeEnabled = false;
                 node.Name = name ?? "Path";
                 var polygon = Flatten(contour, 8).ToArray();
-                layers.Add((node, polygon, Interior(polygon)));
+                areas.Add((node, polygon, Interior(polygon)));
             }
-            if (layers.Count == 0) return null;
-            if (layers.Count == 1)
+            if (areas.Count == 0) return null;
+            if (areas.Count == 1)
             {
-                Center(layers[0].Node);
-                return layers[0].Node;
+                Center(areas[0].Node);
+                return areas[0].Node;
             }
 
             // Subtracting one closed area from another only fills correctly when
             // they are nested. A compound path can also draw a shape that crosses
             // its own outline (a figure in a figure); that is a boolean case this
             // importer does not compute.
-            var depth = new int[layers.Count];
-            var subtract = new bool[layers.Count];
-            for (int i = 0; i < layers.Count; i++)
+            var depth = new int[areas.Count];
+            var subtract = new bool[areas.Count];
+            for (int i = 0; i < areas.Count; i++)
             {
                 var winding = 0;
-                for (int j = 0; j < layers.Count; j++)
-                    if (i != j && Contains(layers[j].Polygon, layers[i].Interior))
+                for (int j = 0; j < areas.Count; j++)
+                    if (i != j && Contains(areas[j].Polygon, areas[i].Interior))
                     {
                         depth[i]++;
                         winding += Math.Sign(
-                            SignedArea(layers[j].Polygon)
+                            SignedArea(areas[j].Polygon)
                         );
                     }
                 var area = Math.Sign(
-                    SignedArea(layers[i].Polygon)
+                    SignedArea(areas[i].Polygon)
                 );
                 // nonzero: the area is a hole when its winding opposes a container's.
                 subtract[i] = depth[i] > 0
@@ -617,11 +617,11 @@ public sealed class SvgImportService
             }
 
             var group = new GroupNode { Name = name ?? "Path", StrokeEnabled = false };
-            foreach (var i in Enumerable.Range(0, layers.Count).OrderBy(i => depth[i]).ThenBy(i => i))
+            foreach (var i in Enumerable.Range(0, areas.Count).OrderBy(i => depth[i]).ThenBy(i => i))
             {
-                layers[i].Node.BlendMode = subtract[i] ? BlendMode.Subtract : BlendMode.Union;
-                Center(layers[i].Node);
-                group.Children.Add(layers[i].Node);
+                areas[i].Node.BlendMode = subtract[i] ? BlendMode.Subtract : BlendMode.Union;
+                Center(areas[i].Node);
+                group.Children.Add(areas[i].Node);
             }
             if (group.Children[0].BlendMode == BlendMode.Subtract)
                 group.Children[0].BlendMode = BlendMode.Union;
