@@ -39,8 +39,8 @@ public readonly partial struct CompositeMaskedColorKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X;
-        int y = (int)ThreadIds.Y;
+        int x = ThreadIds.X;
+        int y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
 
         int sx = x - offsetX, sy = y - offsetY;

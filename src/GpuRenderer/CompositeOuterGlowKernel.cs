@@ -34,8 +34,8 @@ public readonly partial struct CompositeOuterGlowKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X;
-        int y = (int)ThreadIds.Y;
+        int x = ThreadIds.X;
+        int y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
         int idx = y * width + x;
         float ring = Hlsl.Saturate(Hlsl.Saturate(blurredMask[idx] - insideMask[idx]) * intensity);

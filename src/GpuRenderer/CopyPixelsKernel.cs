@@ -15,7 +15,7 @@ public readonly partial struct CopyPixelsKernel : IComputeShader
     { this.output = output; this.input = input; this.width = width; this.height = height; }
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
         output[y * width + x] = input[y * width + x];
     }

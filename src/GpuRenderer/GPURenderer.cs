@@ -29,7 +29,7 @@ public readonly partial struct ColorOverlayToLayerKernel(
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height)
             return;   // tail-lane gate
 
@@ -82,7 +82,7 @@ public readonly partial struct GradientOverlayToLayerKernel(
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height)
             return;   // tail-lane gate
         int idx = y * width + x;

@@ -22,7 +22,7 @@ public readonly partial struct NoiseToLayerKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
         int idx = y * width + x;
         uint px = layer[idx];

@@ -433,8 +433,7 @@ public readonly partial struct SdfDistanceKernel : IComputeShader
                 }
             }
 
-            float dLayer = dCur;
-            sceneD = Min(sceneD, dLayer);
+            sceneD = Min(sceneD, dCur);
         }
 
         distances[y * width + x] = sceneD;

@@ -271,7 +271,7 @@ public readonly partial struct SdfRenderKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if (x >= width || y >= height) return;
         float cx = width * 0.5f, cy = height * 0.5f;
         float wx = (x - cx) / zoom + offsetX;

@@ -10,9 +10,9 @@ internal static class TintHelpers
     {
         float t = Saturate(a);
         float r = ((px >> 16) & 255) / 255.0f, g = ((px >> 8) & 255) / 255.0f, b = (px & 255) / 255.0f;
-        r += ((float)((rgb >> 16) & 255) / 255.0f - r) * t;
-        g += ((float)((rgb >> 8) & 255) / 255.0f - g) * t;
-        b += ((float)(rgb & 255) / 255.0f - b) * t;
+        r += (((rgb >> 16) & 255) / 255.0f - r) * t;
+        g += (((rgb >> 8) & 255) / 255.0f - g) * t;
+        b += ((rgb & 255) / 255.0f - b) * t;
         uint R = (uint)Clamp(r * 255.0f + 0.5f, 0.0f, 255.0f);
         uint G = (uint)Clamp(g * 255.0f + 0.5f, 0.0f, 255.0f);
         uint B = (uint)Clamp(b * 255.0f + 0.5f, 0.0f, 255.0f);
@@ -48,7 +48,7 @@ public readonly partial struct CompositeOuterStrokeKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
         int idx = y * width + x;
         float d = distances[idx];
@@ -77,7 +77,7 @@ public readonly partial struct InnerStrokeToLayerKernel : IComputeShader
 
     public void Execute()
     {
-        int x = (int)ThreadIds.X, y = (int)ThreadIds.Y;
+        int x = ThreadIds.X, y = ThreadIds.Y;
         if ((uint)x >= (uint)width || (uint)y >= (uint)height) return;
         int idx = y * width + x;
         uint px = layer[idx];

@@ -185,11 +185,10 @@ internal sealed class GpuSceneCuller
         int height, float zoom, float offsetX, float offsetY, int tileSize, int spanCount)
     {
         int layers = scene.LayerStarts.Length;
-        const long maxEntries = MaxBinEntries;
         int maxDimension = Math.Max(width, height);
         tileSize = Math.Clamp(tileSize, 1, maxDimension);
         while (tileSize < maxDimension &&
-            CountEntries(width, height, zoom, offsetX, offsetY, tileSize, spanCount) > maxEntries)
+            CountEntries(width, height, zoom, offsetX, offsetY, tileSize, spanCount) > MaxBinEntries)
         {
             tileSize = Math.Min(maxDimension, tileSize * 2);
         }
@@ -273,7 +272,7 @@ internal sealed class GpuSceneCuller
             if (!_keep[i]) continue;
             var (minX, maxX, minY, maxY) = TileBox(
                 i, width, height, zoom, offsetX, offsetY, tileSize, tilesX, tilesY);
-            entries += (long)Math.Max(0, maxX - minX + 1) * (long)Math.Max(0, maxY - minY + 1);
+            entries += (long)Math.Max(0, maxX - minX + 1) * Math.Max(0, maxY - minY + 1);
         }
         return entries;
     }

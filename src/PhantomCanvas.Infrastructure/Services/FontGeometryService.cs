@@ -54,7 +54,7 @@ namespace PhantomCanvas.Infrastructure.Services
                         if (
                             glyphTypeface != null
                             && glyphTypeface.CharacterToGlyphMap.TryGetValue(
-                                (int)key.Character,
+                                key.Character,
                                 out ushort glyphIndex
                             )
                         )

@@ -1314,8 +1314,7 @@ public sealed class SvgImportService
 
             static double Angle(double ux, double uy, double vx, double vy)
             {
-                var a = Math.Atan2(ux * vy - uy * vx, ux * vx + uy * vy);
-                return a;
+                return Math.Atan2(ux * vy - uy * vx, ux * vx + uy * vy);
             }
             Vec2 Point(double aa, double ex, double ey) => new(
                 (float)(cx + rx * ex * cos - ry * ey * sin),
