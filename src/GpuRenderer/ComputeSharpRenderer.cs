@@ -45,11 +45,11 @@ public sealed class ComputeSharpRenderer : IDisposable
         int availNodesFromArray = (nodes?.Length ?? 0) / 10;
         int safeNodeCount = Math.Min(Math.Max(0, nodeCount), Math.Min(availNodesFromArray, availNodes));
         int availLayers = Math.Min(layerStarts?.Length ?? 0, layerCounts?.Length ?? 0);
-        int availLayersFromTransforms = (layerTransforms?.Length ?? 0) / 3;
+        int availLayersFromTransforms = (layerTransforms?.Length ?? 0) / SceneLayout.LayerTransformStride;
         int availLayersFromBlends = layerBlendModes?.Length ?? 0;
         int safeLayerCount = Math.Min(Math.Max(0, layerCount), Math.Min(availLayers, Math.Min(availLayersFromTransforms, availLayersFromBlends)));
 
-        int availEffects = (effects?.Length ?? 0) / 8;
+        int availEffects = (effects?.Length ?? 0) / SceneLayout.EffectStride;
 
         if (safeNodeCount == 0 || safeLayerCount == 0)
         {
@@ -185,7 +185,7 @@ public sealed class ComputeSharpRenderer : IDisposable
             SceneChanges changes = r.UploadScene(nodes, nodeFillColors, nodeStrokeColors,
                 nodeStrokeEnabled is not null && nodeStrokeEnabled.Length >= nodeCount ? nodeStrokeEnabled : FillOnes(nodeCount),
                 textBuffer,
-                textRanges is not null && textRanges.Length >= nodeCount * 2 ? textRanges : new int[Math.Max(1, nodeCount * 2)],
+                textRanges is not null && textRanges.Length >= nodeCount * SceneLayout.TextRangeStride ? textRanges : new int[Math.Max(1, nodeCount * SceneLayout.TextRangeStride)],
                 glyphTable, glyphSegments, polygonPoints,
                 layerStarts, layerCounts, layerTransforms, layerBlendModes);
             r.UploadBins(bins);
@@ -246,13 +246,13 @@ public sealed class ComputeSharpRenderer : IDisposable
                         r.TileOffsets, r.TileRanges, bins.TileSize, bins.TilesX, layerCount, l));
                     Sync(in ctx, r);
 
-                    int eBase = (effectStarts.Length > l ? effectStarts[l] : 0) * 8;
+                    int eBase = (effectStarts.Length > l ? effectStarts[l] : 0) * SceneLayout.EffectStride;
                     int eCount = effectCounts.Length > l ? effectCounts[l] : 0;
 
                     // Effects drawn under the layer: drop shadow, outer glow, long shadow, ripple, outer stroke.
                     for (int e = 0; e < eCount; e++)
                     {
-                        int o = eBase + e * 8;
+                        int o = eBase + e * SceneLayout.EffectStride;
                         float type = effects[o];
                         if (type < 1.5f)
                         {
@@ -322,7 +322,7 @@ public sealed class ComputeSharpRenderer : IDisposable
                     // Effects drawn over the layer: inner glow and inner shadow.
                     for (int e = 0; e < eCount; e++)
                     {
-                        int o = eBase + e * 8;
+                        int o = eBase + e * SceneLayout.EffectStride;
                         float type = effects[o];
                         if (type >= 2.5f && type < 3.5f)
                         {
@@ -398,7 +398,7 @@ public sealed class ComputeSharpRenderer : IDisposable
         {
             for (int e = 0; e < eCount; e++)
             {
-                int o = eStart + e * 8;
+                int o = eStart + e * SceneLayout.EffectStride;
                 if ((int)MathF.Round(effects[o]) != kind) continue;
 
                 switch (kind)
@@ -557,10 +557,10 @@ public sealed class ComputeSharpRenderer : IDisposable
         for (int l = 0; l < first; l++)
         {
             if (!known || effectCounts[l] != _effectCountShadow[l]) { first = l; break; }
-            int n = effectCounts[l] * 8;
+            int n = effectCounts[l] * SceneLayout.EffectStride;
             if (n == 0) continue;
-            int s = effectStarts[l] * 8;
-            int c = _effectStartShadow[l] * 8;
+            int s = effectStarts[l] * SceneLayout.EffectStride;
+            int c = _effectStartShadow[l] * SceneLayout.EffectStride;
             if (s + n > effects.Length || c + n > _effectShadow.Length
                 || !MemoryMarshal.AsBytes<float>(effects.AsSpan(s, n)).SequenceEqual(
                     MemoryMarshal.AsBytes<float>(_effectShadow.AsSpan(c, n))))
@@ -623,7 +623,7 @@ public sealed class ComputeSharpRenderer : IDisposable
 
         // Text, glyph and polygon resources: always bound, here as placeholders.
         using var bText = device.AllocateReadOnlyBuffer(new uint[1]);
-        using var bTextR = device.AllocateReadOnlyBuffer(new int[Math.Max(1, nodeCount * 2)]);
+        using var bTextR = device.AllocateReadOnlyBuffer(new int[Math.Max(1, nodeCount * SceneLayout.TextRangeStride)]);
         using var bGlyphT = device.AllocateReadOnlyBuffer(new float[4]);
         using var bGlyphS = device.AllocateReadOnlyBuffer(new float[4]);
         using var bPolyP = device.AllocateReadOnlyBuffer(new float[2]);
@@ -664,7 +664,7 @@ public sealed class ComputeSharpRenderer : IDisposable
             using var rwOut2 = device.AllocateReadWriteBuffer<float>(width * height);
             for (int ei = 0; ei < effectCount; ei++)
             {
-                int o = ei * 8;
+                int o = ei * SceneLayout.EffectStride;
                 float type = effects[o];
                 if (type < 1.5f)
                 {
@@ -711,7 +711,7 @@ public sealed class ComputeSharpRenderer : IDisposable
 
             for (int ei = 0; ei < effectCount; ei++)
             {
-                int o = ei * 8;
+                int o = ei * SceneLayout.EffectStride;
                 float type = effects[o];
                 if (type >= 2.5f && type < 3.5f)
                 {

@@ -117,15 +117,15 @@ internal sealed class RetainedGpuResources : IDisposable
         ReadOnlySpan<int> layerStarts, ReadOnlySpan<int> layerCounts, ReadOnlySpan<float> layerTransforms, ReadOnlySpan<int> layerBlends)
     {
         int Scaled(int index, int stride) => index == int.MaxValue ? index : index / stride;
-        var record = Math.Min(Math.Min(Math.Min(Scaled(Upload(_nodes, nodes), 11), Upload(_fill, fill)), Upload(_stroke, stroke)), Upload(_strokeEnabled, strokeEnabled));
+        var record = Math.Min(Math.Min(Math.Min(Scaled(Upload(_nodes, nodes), SceneLayout.NodeStride), Upload(_fill, fill)), Upload(_stroke, stroke)), Upload(_strokeEnabled, strokeEnabled));
         var glyphTextChange = Upload(_text, text);
-        var recordChange = Math.Min(record, Scaled(Upload(_textRanges, textRanges), 2));
+        var recordChange = Math.Min(record, Scaled(Upload(_textRanges, textRanges), SceneLayout.TextRangeStride));
         var glyphTableChange = Upload(_glyphTable, glyphTable);
         var glyphSegmentsChange = Upload(_glyphSegments, glyphSegments);
         var polygonPointsChange = Upload(_polygonPoints, polygonPoints);
         var layer = Upload(_layerStarts, layerStarts);
         layer = Math.Min(layer, Upload(_layerCounts, layerCounts));
-        layer = Math.Min(layer, Scaled(Upload(_layerTransforms, layerTransforms), 3));
+        layer = Math.Min(layer, Scaled(Upload(_layerTransforms, layerTransforms), SceneLayout.LayerTransformStride));
         layer = Math.Min(layer, Upload(_layerBlends, layerBlends));
         return new(recordChange, layer, glyphTextChange, glyphTableChange, glyphSegmentsChange, polygonPointsChange);
     }

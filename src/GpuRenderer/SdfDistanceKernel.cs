@@ -270,7 +270,7 @@ public readonly partial struct SdfDistanceKernel : IComputeShader
             int count = layerCounts[li];
             if (count <= 0) continue;
 
-            int tIdx = li * 3;
+            int tIdx = li * GpuRenderer.SceneLayout.LayerTransformStride;
             float ltx = layerTransforms[tIdx], lty = layerTransforms[tIdx + 1], lrot = layerTransforms[tIdx + 2];
 
             float lx = wx - ltx, ly = wy - lty;

@@ -282,7 +282,7 @@ public readonly partial struct SdfRenderKernel : IComputeShader
         {
             int count = layerCounts[li]; if (count <= 0) continue;
 
-            int tIdx = li * 3;
+            int tIdx = li * GpuRenderer.SceneLayout.LayerTransformStride;
             float ltx = layerTransforms[tIdx + 0];
             float lty = layerTransforms[tIdx + 1];
             float lrot = layerTransforms[tIdx + 2];

@@ -144,7 +144,7 @@ internal sealed class GpuSceneCompiler
         {
             _layerStarts = new int[layerCount];
             _layerCounts = new int[layerCount];
-            _layerTransforms = new float[layerCount * 3];
+            _layerTransforms = new float[layerCount * GpuRenderer.SceneLayout.LayerTransformStride];
             _layerBlendModes = new int[layerCount];
             _layerAuxStarts = new int[layerCount * 4];
             _packingValid = false;
@@ -159,15 +159,15 @@ internal sealed class GpuSceneCompiler
             int totalRecords = document.Layers
                 .Where(l => l.Visible)
                 .Sum(l => l.Nodes.Sum(CountRecords));
-            if (_nodes.Length < totalRecords * 11)
-                Array.Resize(ref _nodes, Math.Max(totalRecords * 11, _nodes.Length * 2));
+            if (_nodes.Length < totalRecords * GpuRenderer.SceneLayout.NodeStride)
+                Array.Resize(ref _nodes, Math.Max(totalRecords * GpuRenderer.SceneLayout.NodeStride, _nodes.Length * 2));
             if (_fillColors.Length < totalRecords)
             {
                 int recordsArrayLength = Math.Max(totalRecords, _fillColors.Length * 2);
                 Array.Resize(ref _fillColors, recordsArrayLength);
                 Array.Resize(ref _strokeColors, recordsArrayLength);
                 Array.Resize(ref _strokeEnabled, recordsArrayLength);
-                Array.Resize(ref _textRanges, recordsArrayLength * 2);
+                Array.Resize(ref _textRanges, recordsArrayLength * GpuRenderer.SceneLayout.TextRangeStride);
             }
             _textBufferHead = 0;
             _glyphTableHead = 0;
@@ -185,7 +185,7 @@ internal sealed class GpuSceneCompiler
         {
             var layer = document.Layers[i];
             _layerStarts[i] = offset;
-            int ti = i * 3;
+            int ti = i * GpuRenderer.SceneLayout.LayerTransformStride;
             _layerTransforms[ti] = layer.Transform.X;
             _layerTransforms[ti + 1] = layer.Transform.Y;
             _layerTransforms[ti + 2] = layer.Rotation;
@@ -205,14 +205,14 @@ internal sealed class GpuSceneCompiler
             }
             offset += _layerCounts[i];
 
-            layerEffectStarts[i] = effectFloats.Count / 8;
+            layerEffectStarts[i] = effectFloats.Count / GpuRenderer.SceneLayout.EffectStride;
             if (layer.Visible)
             {
                 var floats = LayerExtensions.BuildEffectsBuffer(layer);
                 FillGradientExtents(layer, floats);
                 FillTextureRecords(layer, floats, imageTextures);
                 effectFloats.AddRange(floats);
-                layerEffectCounts[i] = floats.Length / 8;
+                layerEffectCounts[i] = floats.Length / GpuRenderer.SceneLayout.EffectStride;
             }
         }
 
@@ -240,10 +240,10 @@ internal sealed class GpuSceneCompiler
     internal static void FillGradientExtents(Layer layer, float[] data)
     {
         Aabb? bounds = null;
-        for (int b = 0; b + 8 <= data.Length; b += 8)
+        for (int b = 0; b + GpuRenderer.SceneLayout.EffectStride <= data.Length; b += GpuRenderer.SceneLayout.EffectStride)
         {
             // gradient overlay records only
-            if ((int)MathF.Round(data[b]) != 7)
+            if ((int)MathF.Round(data[b]) != (int)EffectType.GradientOverlay)
                 continue;
             bounds ??= LayerWorldBounds(layer);
             if (bounds is not { } box)
@@ -284,8 +284,8 @@ internal sealed class GpuSceneCompiler
         {
             if (effect is null || !effect.Enabled)
                 continue;
-            int record = index++ * 8;
-            if (effect is ImageTextureEffect texture && record + 8 <= data.Length)
+            int record = index++ * GpuRenderer.SceneLayout.EffectStride;
+            if (effect is ImageTextureEffect texture && record + GpuRenderer.SceneLayout.EffectStride <= data.Length)
             {
                 var image = texture.Image;
                 if (image is null)
@@ -379,18 +379,18 @@ internal sealed class GpuSceneCompiler
                              float extra, float scale,
                              uint fill = 0, uint stroke = 0, int strokeEnabled = 0)
     {
-        int i = index * 11;
+        int i = index * GpuRenderer.SceneLayout.NodeStride;
         _nodes[i]     = kind;
-        _nodes[i + 1] = blend;
-        _nodes[i + 2] = position.X;
-        _nodes[i + 3] = position.Y;
-        _nodes[i + 4] = a;
-        _nodes[i + 5] = b;
-        _nodes[i + 6] = rotation;
-        _nodes[i + 7] = smoothing;
-        _nodes[i + 8] = carveOffset;
-        _nodes[i + 9] = extra;
-        _nodes[i + 10] = scale;
+        _nodes[i + GpuRenderer.SceneLayout.FieldBlend] = blend;
+        _nodes[i + GpuRenderer.SceneLayout.FieldX] = position.X;
+        _nodes[i + GpuRenderer.SceneLayout.FieldY] = position.Y;
+        _nodes[i + GpuRenderer.SceneLayout.FieldA] = a;
+        _nodes[i + GpuRenderer.SceneLayout.FieldB] = b;
+        _nodes[i + GpuRenderer.SceneLayout.FieldRotation] = rotation;
+        _nodes[i + GpuRenderer.SceneLayout.FieldSmoothing] = smoothing;
+        _nodes[i + GpuRenderer.SceneLayout.FieldCarveOffset] = carveOffset;
+        _nodes[i + GpuRenderer.SceneLayout.FieldExtra] = extra;
+        _nodes[i + GpuRenderer.SceneLayout.FieldScale] = scale;
         _fillColors[index] = fill;
         _strokeColors[index] = stroke;
         _strokeEnabled[index] = strokeEnabled;
@@ -434,7 +434,7 @@ internal sealed class GpuSceneCompiler
 
         if (node is PolyCurveNode polyCurve)
         {
-            int count = polyCurve.Points.Count / 3 * 10;
+            int count = polyCurve.Points.Count / 3 * SdfGeometry.CurveSteps;
             WriteShape(startIndex, node, (int)ShapeKind.Polygon, AppendPolygon(count, i => SdfGeometry.CurvePoint(polyCurve.Points, i)), count);
             return 1;
         }
@@ -513,8 +513,8 @@ internal sealed class GpuSceneCompiler
     /// <summary>Appends polygon vertices to the frame-scoped buffer, returns the offset.</summary>
     private int AppendPolygon(int count, Func<int, Vec2> point)
     {
-        int offset = _polygonPointsHead / 2;
-        int needed = _polygonPointsHead + count * 2;
+        int offset = _polygonPointsHead / GpuRenderer.SceneLayout.PolygonPointStride;
+        int needed = _polygonPointsHead + count * GpuRenderer.SceneLayout.PolygonPointStride;
         if (needed > _polygonPoints.Length)
             Array.Resize(ref _polygonPoints, Math.Max(needed, _polygonPoints.Length * 2));
         for (int i = 0; i < count; i++)
@@ -543,10 +543,10 @@ internal sealed class GpuSceneCompiler
             if (!_frameGlyphCache.TryGetValue((text.FontName, ch), out int index))
             {
                 var (outline, advance) = FontGeometryService.GetGlyph(text.FontName, ch);
-                int needed = _glyphSegmentsHead + outline.Count * 4;
+                int needed = _glyphSegmentsHead + outline.Count * GpuRenderer.SceneLayout.GlyphSegmentStride;
                 if (needed > _glyphSegments.Length)
                     Array.Resize(ref _glyphSegments, Math.Max(needed, _glyphSegments.Length * 2));
-                int baseVertex = _glyphSegmentsHead / 4;
+                int baseVertex = _glyphSegmentsHead / GpuRenderer.SceneLayout.GlyphSegmentStride;
                 foreach (var v in outline)
                 {
                     _glyphSegments[_glyphSegmentsHead++] = v.X;
@@ -554,9 +554,9 @@ internal sealed class GpuSceneCompiler
                     _glyphSegments[_glyphSegmentsHead++] = v.Z;
                     _glyphSegments[_glyphSegmentsHead++] = v.W;
                 }
-                index = _glyphTableHead / 4;
-                if (_glyphTableHead + 4 > _glyphTable.Length)
-                    Array.Resize(ref _glyphTable, Math.Max(_glyphTableHead + 4, _glyphTable.Length * 2));
+                index = _glyphTableHead / GpuRenderer.SceneLayout.GlyphTableStride;
+                if (_glyphTableHead + GpuRenderer.SceneLayout.GlyphTableStride > _glyphTable.Length)
+                    Array.Resize(ref _glyphTable, Math.Max(_glyphTableHead + GpuRenderer.SceneLayout.GlyphTableStride, _glyphTable.Length * 2));
                 _glyphTable[_glyphTableHead++] = baseVertex;
                 _glyphTable[_glyphTableHead++] = outline.Count;
                 _glyphTable[_glyphTableHead++] = advance;
@@ -565,7 +565,7 @@ internal sealed class GpuSceneCompiler
             }
             _textBuffer[_textBufferHead++] = (uint)index;
         }
-        _textRanges[recordIndex * 2] = start;
-        _textRanges[recordIndex * 2 + 1] = length;
+        _textRanges[recordIndex * GpuRenderer.SceneLayout.TextRangeStride] = start;
+        _textRanges[recordIndex * GpuRenderer.SceneLayout.TextRangeStride + 1] = length;
     }
 }

@@ -65,10 +65,10 @@ internal sealed class GpuSceneCuller
         if (layer >= scene.EffectCounts.Length)
             return 0f;
         float reach = 0f;
-        int start = scene.EffectStarts[layer] * 8;
+        int start = scene.EffectStarts[layer] * SceneLayout.EffectStride;
         for (int i = 0; i < scene.EffectCounts[layer]; i++)
         {
-            float value = GpuRenderer.ComputeSharpRenderer.OutsideReach(scene.Effects, start + i * 8);
+            float value = GpuRenderer.ComputeSharpRenderer.OutsideReach(scene.Effects, start + i * SceneLayout.EffectStride);
             if (float.IsFinite(value))
                 reach = MathF.Max(reach, value);
         }
@@ -137,7 +137,7 @@ internal sealed class GpuSceneCuller
                 }
                 float layerMargin = margin + 1.25f * partnerReach +
                     OutsideEffectReach(scene, layer);
-                int tb = layer * 3;
+                int tb = layer * SceneLayout.LayerTransformStride;
                 float ltx = scene.LayerTransforms[tb], lty = scene.LayerTransforms[tb + 1];
                 float lrot = scene.LayerTransforms[tb + 2];
                 for (int s = 0; s < runSpans.Count; s++)
@@ -328,8 +328,8 @@ internal sealed class GpuSceneCuller
         if (_fill.Length < originalCount)
         {
             int n = Math.Max(originalCount, _fill.Length * 2);
-            _nodes = new float[n * 11]; _fill = new uint[n]; _stroke = new uint[n];
-            _strokeEnabled = new int[n]; _textRanges = new int[n * 2];
+            _nodes = new float[n * SceneLayout.NodeStride]; _fill = new uint[n]; _stroke = new uint[n];
+            _strokeEnabled = new int[n]; _textRanges = new int[n * SceneLayout.TextRangeStride];
         }
         int destination = 0, pos = 0;
         for (int layer = 0; layer < layers; layer++)
@@ -338,11 +338,11 @@ internal sealed class GpuSceneCuller
             foreach (var span in _spans[layer])
             {
                 if (!_keep[pos++]) continue;
-                Array.Copy(scene.Nodes, span.Start * 11, _nodes, destination * 11, span.Count * 11);
+                Array.Copy(scene.Nodes, span.Start * SceneLayout.NodeStride, _nodes, destination * SceneLayout.NodeStride, span.Count * SceneLayout.NodeStride);
                 Array.Copy(scene.FillColors, span.Start, _fill, destination, span.Count);
                 Array.Copy(scene.StrokeColors, span.Start, _stroke, destination, span.Count);
                 Array.Copy(scene.StrokeEnabled, span.Start, _strokeEnabled, destination, span.Count);
-                Array.Copy(scene.TextRanges, span.Start * 2, _textRanges, destination * 2, span.Count * 2);
+                Array.Copy(scene.TextRanges, span.Start * SceneLayout.TextRangeStride, _textRanges, destination * SceneLayout.TextRangeStride, span.Count * SceneLayout.TextRangeStride);
                 destination += span.Count;
             }
             _layerCounts[layer] = destination - _layerStarts[layer];
@@ -368,8 +368,8 @@ internal sealed class GpuSceneCuller
             while (start < end)
             {
                 var (footprint, next) = Parse(scene, start, end);
-                int packed = start * 11;
-                list.Add(new(start, next - start, (int)MathF.Round(scene.Nodes[packed + 1]), scene.Nodes[packed + 7], footprint));
+                int packed = start * SceneLayout.NodeStride;
+                list.Add(new(start, next - start, (int)MathF.Round(scene.Nodes[packed + SceneLayout.FieldBlend]), scene.Nodes[packed + SceneLayout.FieldSmoothing], footprint));
                 start = next;
             }
             _spans[layer] = list;
@@ -380,13 +380,13 @@ internal sealed class GpuSceneCuller
     internal static (Footprint footprint, int next) Parse(PackedScene scene, int index, int end)
     {
         float[] nodes = scene.Nodes;
-        int packed = index * 11;
+        int packed = index * SceneLayout.NodeStride;
         int kind = (int)MathF.Round(nodes[packed]);
-        float x = nodes[packed + 2], y = nodes[packed + 3], rot = nodes[packed + 6], scale = nodes[packed + 10];
-        if (kind == 9) return (Footprint.Unbounded, index + 1);
-        if (kind != 8)
+        float x = nodes[packed + SceneLayout.FieldX], y = nodes[packed + SceneLayout.FieldY], rot = nodes[packed + SceneLayout.FieldRotation], scale = nodes[packed + SceneLayout.FieldScale];
+        if (kind == SceneLayout.KindGroupEnd) return (Footprint.Unbounded, index + 1);
+        if (kind != SceneLayout.KindGroupStart)
         {
-            return (GpuSceneCuller.Place(Leaf(scene, index, kind), x, y, kind == 0 ? 0f : rot,
+            return (GpuSceneCuller.Place(Leaf(scene, index, kind), x, y, kind == SceneLayout.KindCircle ? 0f : rot,
                 scale, scale), index + 1);
         }
 
@@ -398,10 +398,10 @@ internal sealed class GpuSceneCuller
         List<Footprint> hulls = [];
         while (i < end)
         {
-            int record = i * 11;
-            if ((int)MathF.Round(nodes[record]) == 9) break;
-            int blend = (int)MathF.Round(nodes[record + 1]);
-            float smoothing = nodes[record + 7];
+            int record = i * SceneLayout.NodeStride;
+            if ((int)MathF.Round(nodes[record]) == SceneLayout.KindGroupEnd) break;
+            int blend = (int)MathF.Round(nodes[record + SceneLayout.FieldBlend]);
+            float smoothing = nodes[record + SceneLayout.FieldSmoothing];
             var (child, next) = Parse(scene, i, end); i = next;
             if (contributors != 0 && blend != Union && blend != Carve) continue;
             if (contributors > 0 && blend == Union && smoothing > 0f)
@@ -427,11 +427,11 @@ internal sealed class GpuSceneCuller
         foreach (var hull in hulls)
             radius = MathF.Max(radius, MathF.Sqrt((hull.X - cx) * (hull.X - cx) +
                 (hull.Y - cy) * (hull.Y - cy)) + hull.Radius);
-        float closeRadius = nodes[close * 11 + 4], closeSmoothing = nodes[close * 11 + 5];
+        float closeRadius = nodes[close * SceneLayout.NodeStride + SceneLayout.FieldA], closeSmoothing = nodes[close * SceneLayout.NodeStride + SceneLayout.FieldB];
         slack += boundaryReach + MathF.Max(0f, closeRadius) + (closeSmoothing > 0f ? closeSmoothing * 0.5f : 0f);
         var union = new Footprint(cx, cy, radius, factor, cap, slack);
         float rotation = MathF.Abs(rot) > RotationEpsilon ? rot : 0f;
-        return (Place(union, x, y, rotation, scale, nodes[close * 11 + 10]), close + 1);
+        return (Place(union, x, y, rotation, scale, nodes[close * SceneLayout.NodeStride + SceneLayout.FieldScale]), close + 1);
     }
 
     /// <summary>Applies one node's translation, rotation and uniform scale to a footprint; a non-uniform,
@@ -451,36 +451,36 @@ internal sealed class GpuSceneCuller
     private static Footprint Leaf(PackedScene scene, int index, int kind)
     {
         float[] nodes = scene.Nodes;
-        int packed = index * 11;
-        float a = nodes[packed + 4], b = nodes[packed + 5], radius = nodes[packed + 9];
+        int packed = index * SceneLayout.NodeStride;
+        float a = nodes[packed + SceneLayout.FieldA], b = nodes[packed + SceneLayout.FieldB], radius = nodes[packed + SceneLayout.FieldExtra];
         switch (kind)
         {
-            case 0: return Footprint.Circle(0, 0, a, 1f, float.PositiveInfinity);
-            case 1:
+            case SceneLayout.KindCircle: return Footprint.Circle(0, 0, a, 1f, float.PositiveInfinity);
+            case SceneLayout.KindRect:
                 if (radius < 0f) return Footprint.Unbounded;
                 return Footprint.Circle(0, 0, MathF.Sqrt(a * a + b * b) * 0.5f + radius);
-            case 2:
+            case SceneLayout.KindEllipse:
                 float minor = MathF.Min(a, b), major = MathF.Max(a, b) + 1e-6f;
                 if (!(minor > 0f)) return Footprint.Unbounded;
                 return Footprint.Circle(0, 0, major, minor / major * 0.9999f);
-            case 3: return Footprint.Circle(0, 0, MathF.Max(0f, a) * 0.5f + MathF.Max(0f, b) * 0.5f);
-            case 4: return Footprint.Circle(0, 0, MathF.Max(a, b));
-            case 5:
+            case SceneLayout.KindCapsule: return Footprint.Circle(0, 0, MathF.Max(0f, a) * 0.5f + MathF.Max(0f, b) * 0.5f);
+            case SceneLayout.KindAnnulus: return Footprint.Circle(0, 0, MathF.Max(a, b));
+            case SceneLayout.KindRegularPolygon:
                 return Footprint.Circle(0, 0, a, MathF.Cos(MathF.PI / MathF.Max(3f, b)) * 0.9999f);
-            case 7:
+            case SceneLayout.KindPolygon:
                 int offset = (int)a, count = (int)b;
                 if (count < 3) return Footprint.Circle(0, 0, 0, 1f, TextFallbackDistance);
                 float minX = float.PositiveInfinity, minY = float.PositiveInfinity;
                 float maxX = float.NegativeInfinity, maxY = float.NegativeInfinity;
                 for (int p = 0; p < count; p++)
                 {
-                    float vx = scene.PolygonPoints[(offset + p) * 2];
-                    float vy = scene.PolygonPoints[(offset + p) * 2 + 1];
+                    float vx = scene.PolygonPoints[(offset + p) * SceneLayout.PolygonPointStride];
+                    float vy = scene.PolygonPoints[(offset + p) * SceneLayout.PolygonPointStride + 1];
                     minX = MathF.Min(minX, vx); maxX = MathF.Max(maxX, vx);
                     minY = MathF.Min(minY, vy); maxY = MathF.Max(maxY, vy);
                 }
                 return BoxCircle(minX, minY, maxX, maxY);
-            case 6: return Text(scene, index, a, b);
+            case SceneLayout.KindText: return Text(scene, index, a, b);
             default: return Footprint.Unbounded;
         }
     }
@@ -488,12 +488,12 @@ internal sealed class GpuSceneCuller
     private static Footprint Text(PackedScene scene, int index, float fontSize, float spacing)
     {
         if (!(fontSize > 0f)) return Footprint.Unbounded;
-        int start = scene.TextRanges[index * 2], count = scene.TextRanges[index * 2 + 1];
+        int start = scene.TextRanges[index * SceneLayout.TextRangeStride], count = scene.TextRanges[index * SceneLayout.TextRangeStride + 1];
         if (count <= 0) return Footprint.Circle(0f, 0f, 0f, 1f, TextFallbackDistance);
         float scale = fontSize / 100f, width = 0f;
         for (int i = 0; i < count; i++)
         {
-            width += scene.GlyphTable[(int)scene.TextBuffer[start + i] * 4 + 2] * scale;
+            width += scene.GlyphTable[(int)scene.TextBuffer[start + i] * SceneLayout.GlyphTableStride + 2] * scale;
             if (i < count - 1) width += spacing;
         }
         float cursor = -width * 0.5f;
@@ -501,12 +501,12 @@ internal sealed class GpuSceneCuller
         float maxX = float.NegativeInfinity, maxY = float.NegativeInfinity;
         for (int i = 0; i < count; i++)
         {
-            int glyph = (int)scene.TextBuffer[start + i], tuple = glyph * 4;
+            int glyph = (int)scene.TextBuffer[start + i], tuple = glyph * SceneLayout.GlyphTableStride;
             int begin = (int)scene.GlyphTable[tuple];
             int segments = (int)scene.GlyphTable[tuple + 1];
             for (int segment = 0; segment < segments; segment++)
             {
-                int offset = (begin + segment) * 4;
+                int offset = (begin + segment) * SceneLayout.GlyphSegmentStride;
                 for (int p = 0; p < 4; p += 2)
                 {
                     float x = cursor + scene.GlyphSegments[offset + p] * scale;

@@ -93,7 +93,7 @@ internal static class SceneLayoutValidator
             var kind = (int)kindValue;
             // The kernel decodes these floats with an integer compare, so a
             // non-integral or out-of-range code would be silently misread.
-            if (kindValue != kind || kind < 0 || kind > 9)
+            if (kindValue != kind || kind < 0 || kind > KindGroupEnd)
             {
                 return Describe(layer, index, $"unknown record kind {kindValue}");
             }
