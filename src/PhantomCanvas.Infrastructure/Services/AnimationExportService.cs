@@ -366,7 +366,7 @@ public class AnimationExportService : IAnimationExportService
                 else
                 {
                     area += (long)(sprite.Width + SpriteSpacing) * (sprite.Height + SpriteSpacing);
-                    if (area > 67_108_864L)
+                    if (area > (long)MaxSheetSize * MaxSheetSize)
                         throw new InvalidOperationException(
                             $"The frames do not fit in a {MaxSheetSize}×{MaxSheetSize} sprite sheet. Lower the frame rate or the render camera size, or turn on trimming.");
                     frameSprite[f] = sprites.Count;

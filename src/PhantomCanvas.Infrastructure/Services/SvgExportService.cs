@@ -294,7 +294,7 @@ public sealed class SvgExportService
         {
             string id = $"m{++_maskCount}";
             _defs.Append($"<mask id='{id}' maskUnits='userSpaceOnUse' {MaskExtent}>\n");
-            if (!keepInside) _defs.Append($"<rect x='-1000000' y='-1000000' width='2000000' height='2000000' fill='white'/>\n");
+            if (!keepInside) _defs.Append($"<rect {MaskExtent} fill='white'/>\n");
             _defs.Append(maskShape).Append("</mask>\n");
             acc.Insert(0, $"<g mask='url(#{id})'>\n").Append("</g>\n");
         }
@@ -417,7 +417,7 @@ public sealed class SvgExportService
                 Paint.White => $"{element} fill='white'{rule}{(dilate > 0f ? $" stroke='white' stroke-width='{N(2f * dilate * unit)}' stroke-linejoin='round'" : "")}/>\n",
                 Paint.Black => $"{element} fill='black'{rule}{(dilate > 0f ? $" stroke='black' stroke-width='{N(2f * dilate * unit)}' stroke-linejoin='round'" : "")}/>\n",
                 _ => $"{element} fill='{Rgb(node.FillColor)}'{Opacity("fill-opacity", node.FillColor)}{rule}" +
-                     (node.StrokeEnabled ? $" stroke='{Rgb(node.StrokeColor)}'{Opacity("stroke-opacity", node.StrokeColor)} stroke-width='{N(2f * unit)}' stroke-linejoin='round'" : "") + "/>\n",
+                     (node.StrokeEnabled ? $" stroke='{Rgb(node.StrokeColor)}'{Opacity("stroke-opacity", node.StrokeColor)} stroke-width='{N(StrokeWidth * unit)}' stroke-linejoin='round'" : "") + "/>\n",
             };
         }
 
@@ -429,7 +429,7 @@ public sealed class SvgExportService
             // The node's stroke band paints first at width + 2 unit; the fill band then paints on
             // top, narrowed by 2 unit when stroked, and only while it keeps a positive width.
             var bands = new StringBuilder();
-            float strokeWidth = 2f * unit;
+            float strokeWidth = StrokeWidth * unit;
             if (node.StrokeEnabled)
                 bands.Append($"{element}{LineAttrs} stroke='{Rgb(node.StrokeColor)}'{Opacity("stroke-opacity", node.StrokeColor)} stroke-width='{N(width + strokeWidth)}'/>\n");
             float fillWidth = node.StrokeEnabled ? width - strokeWidth : width;
@@ -466,7 +466,7 @@ public sealed class SvgExportService
                 ? $"{element} fill='none' stroke='{(paint == Paint.White ? "white" : "black")}' stroke-width='{N(2f * dilate * unit)}' stroke-linejoin='round'/>\n"
                 : "";
             return text.StrokeEnabled
-                ? $"{element} fill='none' stroke='{Rgb(text.StrokeColor)}'{Opacity("stroke-opacity", text.StrokeColor)} stroke-width='{N(2f * unit)}' stroke-linejoin='round'/>\n"
+                ? $"{element} fill='none' stroke='{Rgb(text.StrokeColor)}'{Opacity("stroke-opacity", text.StrokeColor)} stroke-width='{N(StrokeWidth * unit)}' stroke-linejoin='round'/>\n"
                 : "";
         }
 

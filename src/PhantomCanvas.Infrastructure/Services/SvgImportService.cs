@@ -408,7 +408,7 @@ public sealed class SvgImportService
             if (name is null || nodes.Count < 2) return nodes;
             // A group that would nest deeper than the scene allows is left out;
             // its members are kept ungrouped.
-            if (1 + nodes.Max(Depth) > 7) return nodes;
+            if (1 + nodes.Max(Depth) > GroupNode.MaxNestingDepth) return nodes;
             var group = new GroupNode { Name = name, StrokeEnabled = false };
             group.Children.AddRange(nodes);
             Center(group);
