@@ -92,8 +92,8 @@ Partial Public Class MainWindow
         Dim centerScreen = New Point(cx, cy)
 
         ' Document -> Screen of pivot
-        Dim sx = pivot.X * zoom + cx
-        Dim sy = pivot.Y * zoom + cy
+        Dim sx = (pivot.X - offset.X) * zoom + cx
+        Dim sy = (pivot.Y - offset.Y) * zoom + cy
         Dim rotatedScreen = RotatePointAround(New Point(sx, sy), centerScreen, -angleDeg)
 
         ' Calculate new offset so pivot stays at screen position
