@@ -748,12 +748,15 @@ Partial Public Class ModularMainViewModel
         End Get
         Set(value As Layer)
             _activeLayer = value
+            _selectedLayerIndex = If(value Is Nothing, -1, _currentDocument.Layers.IndexOf(value))
             _currentDocument.ActiveLayerId = value?.Id
             OnPropertyChanged(NameOf(ActiveLayer))
+            OnPropertyChanged(NameOf(SelectedLayerIndex))
             OnPropertyChanged(NameOf(ActiveLayerName))
             OnPropertyChanged(NameOf(ActiveLayerBlendMode))
             RefreshEffectProperties()
             RaiseSelectedPropertiesChanged()
+            RequeryCommands()
         End Set
     End Property
 
