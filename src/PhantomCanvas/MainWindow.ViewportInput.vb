@@ -92,9 +92,7 @@ Partial Public Class MainWindow
         Dim centerScreen = New Point(cx, cy)
 
         ' Document -> Screen of pivot
-        Dim sx = (pivot.X - offset.X) * zoom + cx
-        Dim sy = (pivot.Y - offset.Y) * zoom + cy
-        Dim rotatedScreen = RotatePointAround(New Point(sx, sy), centerScreen, -angleDeg)
+        Dim rotatedScreen = RotatePointAround(WorldToScreenPoint(pivot), centerScreen, -angleDeg)
 
         ' Calculate new offset so pivot stays at screen position
         Dim newOffsetX = offset.X + (cx - rotatedScreen.X) / zoom
