@@ -314,11 +314,13 @@ Public Class ViewModelTests
     End Sub
 
     <Fact>
-    Public Sub MoveControlPoint_OnATurnedBezier_MovesThePointByTheWorldDelta()
+    Public Sub MoveControlPoint_OnATurnedScaledBezierInATurnedLayer_MovesThePointByTheWorldDelta()
         Dim vm = NewViewModel()
         Dim bezier = AddAt(vm, vm.AddBezierCommand, 0, 0)
         vm.SelectNode(bezier.Id)
         bezier.Rotation = 90
+        bezier.Scale = 2
+        vm.ActiveLayer.Rotation = 30
         Dim start = vm.GetSelectedControlPoints()(1).WorldPosition
 
         vm.MoveControlPoint(bezier.Id, 1, New Vec2(20, 0))

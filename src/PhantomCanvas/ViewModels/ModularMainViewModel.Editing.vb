@@ -172,9 +172,9 @@ Partial Public Class ModularMainViewModel
             Sub()
                 Dim node = _currentDocument.FindNode(nodeId)
                 If node Is Nothing Then Return
-                ' Points and vertices sit in the node's frame: the world delta is turned back by the
-                ' node's rotation.
-                Dim localDelta = RotatePoint(deltaWorld, -node.Rotation)
+                ' Points and vertices sit in the node's frame, the one GetSelectedControlPoints shows
+                ' them through: the world delta is carried back into it.
+                Dim localDelta = NodeFrame(node).InverseVector(deltaWorld)
 
                 If TypeOf node Is BezierNode Then
                     Dim bezier = CType(node, BezierNode)
