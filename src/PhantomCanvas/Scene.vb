@@ -91,8 +91,14 @@ Public Class Scene
         Dim results As New List(Of ISdfNode)()
         For Each lyr In Layers
             If Not lyr.Visible Then Continue For
+            ' Node boxes sit in the layer's space, so the world area is carried into it, as Evaluate
+            ' carries its point, and bounded there.
+            Dim corners = {lyr.Transform.ToLocal(New Vec2(rect.Left, rect.Top)), lyr.Transform.ToLocal(New Vec2(rect.Right, rect.Top)),
+                           lyr.Transform.ToLocal(New Vec2(rect.Left, rect.Bottom)), lyr.Transform.ToLocal(New Vec2(rect.Right, rect.Bottom))}
+            Dim minX = corners.Min(Function(c) c.X), minY = corners.Min(Function(c) c.Y)
+            Dim localRect As New RectF(minX, minY, corners.Max(Function(c) c.X) - minX, corners.Max(Function(c) c.Y) - minY)
             For Each n In lyr.Nodes
-                If n.GetAabb().Intersects(rect) Then results.Add(n)
+                If n.GetAabb().Intersects(localRect) Then results.Add(n)
             Next
         Next
         Return results
