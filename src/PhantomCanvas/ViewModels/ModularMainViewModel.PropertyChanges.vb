@@ -192,19 +192,20 @@ Namespace ViewModels
         End Sub
 
         ''' <summary>
-        ''' Renames the active layer, then marks the document dirty and refreshes the layer list.
+        ''' Renames the active layer, then marks the document, when one is open, dirty and refreshes the
+        ''' layer list.
         ''' </summary>
         Private Sub OnActiveLayerNameChanged(value As String)
             RunOnUiThread(Sub()
                               If _activeLayer Is Nothing Then Return
                               _activeLayer.Name = value
                               _activeLayer.Touch()
-                              _currentDocument.IsDirty = True
+                              If _currentDocument IsNot Nothing Then _currentDocument.IsDirty = True
                               OnPropertyChanged(NameOf(ActiveLayerName))
                               OnPropertyChanged(NameOf(Layers))
                               OnPropertyChanged(NameOf(LayerDisplayNames))
                               OnPropertyChanged(NameOf(SelectedLayerIndex))
-                              _currentDocument.TouchGeometry()
+                              _currentDocument?.TouchGeometry()
                           End Sub)
         End Sub
 
